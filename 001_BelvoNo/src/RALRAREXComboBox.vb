@@ -1,0 +1,62 @@
+Imports System.Windows.Controls
+Imports System.Windows.Input
+
+Public Class RALRAREXComboBox
+    Inherits ComboBox
+
+    Private mbLimitToList As Boolean = True
+
+    Property LimitToList() As Boolean
+        Get
+            Return mbLimitToList
+        End Get
+        Set(value As Boolean)
+            mbLimitToList = value
+        End Set
+    End Property
+
+    Protected Overrides Sub OnPreviewTextInput(ByVal e As TextCompositionEventArgs)
+        MyBase.OnPreviewTextInput(e)
+
+        Dim displayText As String
+        Dim noMatch As Boolean
+        Dim removeBefore As Integer
+
+        If mbLimitToList Then
+            ' Exact type test; TextBox subclasses are not filtered.
+            If e.OriginalSource.GetType() Is GetType(TextBox) Then
+                Dim tb As TextBox = CType(e.OriginalSource, TextBox)
+                removeBefore = 0
+                Dim removeAfter As Integer
+
+                If Text.Length > 0 Then
+                    ' With Text "abcd", SelectionStart 1, SelectionLength 2: removeAfter is 1,
+                    ' giving "a" & e.Text & "d", so typing replaces the selection.
+                    removeAfter = Text.Length - tb.SelectionLength - tb.SelectionStart
+                    displayText = Microsoft.VisualBasic.Left(Text, tb.SelectionStart) &
+                                  e.Text &
+                                  Microsoft.VisualBasic.Right(Text, removeAfter)
+                Else
+                    ' An empty candidate matches every item, so the first keystroke passes if
+                    ' Items is non-empty; with no items all input is refused.
+                    displayText = Text
+                End If
+
+                noMatch = False
+                For Each item As Object In Items
+                    Dim sItem As String = item.ToString()
+                    ' Substring match, not prefix; True here means found.
+                    If sItem.ToUpper().Contains(displayText.ToUpper()) Then
+                        noMatch = True
+                        Exit For
+                    End If
+                Next
+
+                If Not noMatch Then
+                    e.Handled = True
+                End If
+            End If
+        End If
+    End Sub
+
+End Class

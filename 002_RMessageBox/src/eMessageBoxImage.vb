@@ -1,0 +1,14 @@
+''' <summary>
+''' None is not first: an unset variable of this type holds Asterick.
+''' </summary>
+Public Enum eMessageBoxImage
+    Asterick
+    [Error]
+    Exclaimation
+    Hand
+    Information
+    None
+    Question
+    [Stop]
+    Warning
+End Enum

@@ -1,0 +1,15 @@
+Namespace SLMWS
+    
+    ''' <summary>
+    ''' This is a generated WCF contract. ConfigurationName must match the endpoint contract name in
+    ''' the application configuration.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0"),  _
+     System.ServiceModel.ServiceContractAttribute([Namespace]:="http://www.rensavo.com/", ConfigurationName:="SLMWS.Service1Soap")>  _
+    Public Interface Service1Soap
+        
+        <System.ServiceModel.OperationContractAttribute(Action:="http://www.rensavo.com/HelloWorld", ReplyAction:="*")>  _
+        Function HelloWorld(ByVal request As HelloWorldRequest) As HelloWorldResponse
+    End Interface
+    
+End Namespace
