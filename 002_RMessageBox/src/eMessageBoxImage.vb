@@ -11,4 +11,5 @@ Public Enum eMessageBoxImage
     Question
     [Stop]
     Warning
+    thumb
 End Enum

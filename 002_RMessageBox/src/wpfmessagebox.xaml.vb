@@ -92,11 +92,11 @@ Partial Public Class wpfMessageBox
         Dim bImage As System.Drawing.Image = Nothing
 
         Select Case eImage
-            Case eMessageBoxImage.Asterisk
+            Case eMessageBoxImage.Asterick
                 bImage = My.Resources.Asterick64
             Case eMessageBoxImage.Error
                 bImage = My.Resources.Error64
-            Case eMessageBoxImage.Exclamation
+            Case eMessageBoxImage.Exclaimation
                 bImage = My.Resources.Exclaimation64
             Case eMessageBoxImage.Hand
                 bImage = My.Resources.Hand64
@@ -112,6 +112,8 @@ Partial Public Class wpfMessageBox
                 bImage = My.Resources.Stop64
             Case eMessageBoxImage.Warning
                 bImage = My.Resources.Warning64
+            Case eMessageBoxImage.thumb
+                bImage = My.Resources.Thumb64
         End Select
 
         If bImage Is Nothing Then

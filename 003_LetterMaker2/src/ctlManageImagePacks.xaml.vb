@@ -647,7 +647,7 @@ Partial Public Class ctlManageImagePacks
         fNewIM.Owner = Helper.FindParentOf(Of wpfManageImagePacks)(Me)
         If fNewIM.ShowDialog Then
             If _ImagePacks.ImagePackList.ContainsKey(fNewIM.ImagePackName) Then
-                RMessageBox.R.MessageBox.Show("Image Pack " & fNewIM.ImagePackName & " Already Exists", "Add Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Exclamation, True)
+                RMessageBox.R.MessageBox.Show("Image Pack " & fNewIM.ImagePackName & " Already Exists", "Add Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Exclaimation, True)
             Else
                 wpImages.Children.Clear()
                 _CurrentImagePack = New ImagePacks.CImagePack(fNewIM.ImagePackName)
@@ -827,7 +827,7 @@ Partial Public Class ctlManageImagePacks
         If frmName.ShowDialog Then
             ' TagList is keyed by lower-case name, which is also how tags are deleted below.
             If Tags.CTags.TagList.ContainsKey(frmName.ImagePackName.ToLower) Then
-                RMessageBox.R.MessageBox.Show("Can not add Tag " & frmName.ImagePackName & ", it already exists.", "Tag Add Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Exclamation, True)
+                RMessageBox.R.MessageBox.Show("Can not add Tag " & frmName.ImagePackName & ", it already exists.", "Tag Add Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Exclaimation, True)
             Else
                 Dim Tag As Tags.CTag = Tags.CTags.AddTag(frmName.ImagePackName, False)
                 SetUpTagsToImage()
