@@ -83,6 +83,10 @@ Class Application
             Dim newImagePacks As New CImagePacks
             _ImagePacks.LoadExistingImagePackList()
 
+            ' Windows shown so far (licence and pack messages, the registration window) closed
+            ' under OnExplicitShutdown; from here the program ends with its last window.
+            ShutdownMode = ShutdownMode.OnLastWindowClose
+
         Else
             Shutdown()
         End If
@@ -224,7 +228,7 @@ Class Application
         If regWindow.ReturnValue = 0 Then
             Shutdown()
         Else
-            If regWindow.DXF Is Nothing = False Then
+            If regWindow.ReturnValue = 10 Then
                 Try
                     uDXF(regWindow.DXF)
                     R.MessageBox.Show("Thank you for registering!", "Registration Success", Nothing, eMessageBoxImage.thumb)

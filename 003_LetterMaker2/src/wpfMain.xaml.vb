@@ -106,7 +106,7 @@ Public Class wpfMain
             _bSettingOutputFontSizeNud = bSetNud
 
             ' Smooth letters keep their size in CConfig and step by 20; classic letters step by 1.
-            If CConfig.UseSmoothLetters = True Then
+            If CConfig.Config.UseSmoothLetters = True Then
                 If bSetNud = True Then
                     _FontOptions.nudOutputFontSize.Value = CConfig.Config.SmoothImageFontSize
                 End If
@@ -118,7 +118,7 @@ Public Class wpfMain
                 _FontOptions.nudOutputFontSize.Increment = 20
             Else
                 If bSetNud = True Then
-                    _FontOptions.nudOutputFontSize.Value = My.Settings.ClassicImageFontSize
+                    _FontOptions.nudOutputFontSize.Value = CConfig.Config.ClassicImageFontSize
                 End If
 
                 If _FontOptions.nudOutputFontSize.Value.HasValue = True Then
