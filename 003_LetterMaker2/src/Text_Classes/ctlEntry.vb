@@ -77,6 +77,26 @@ Namespace Text_Classes
       DefaultStyleKeyProperty.OverrideMetadata(GetType(ctlEntry), New FrameworkPropertyMetadata(GetType(ctlEntry)))
     End Sub
 
+    Public Sub New()
+      Me._TextEntry = New CTextEntry(Me)
+
+      Me._CursorTimer = New DispatcherTimer With {.Interval = New TimeSpan(0, 0, 0, 0, 500)}
+      AddHandler Me._CursorTimer.Tick, AddressOf _CursorTimer_Tick
+
+      SetUpContextMenu()
+      ' The TextBox's own Cut, Copy and Paste are stopped here; the control's commands and keys
+      ' do that work.
+      For Each ClipCommand As RoutedUICommand In New RoutedUICommand() {ApplicationCommands.Cut, ApplicationCommands.Copy, ApplicationCommands.Paste}
+        Dim ClipBinding As New CommandBinding(ClipCommand)
+        AddHandler ClipBinding.PreviewExecuted, AddressOf me_PreviewExecuted
+        Me.CommandBindings.Add(ClipBinding)
+      Next
+
+      AddHandler Me.GotKeyboardFocus, AddressOf Me_GotKeyboardFocus
+      AddHandler Me.LostKeyboardFocus, AddressOf Me_LostKeyboardFocus
+      AddHandler Me.SelectionChanged, AddressOf ctlEntry_SelectionChanged
+    End Sub
+
 
 #End Region
 
