@@ -543,6 +543,7 @@ Public Class CConfigInfo
 
         ConfigInfo.XUserOffset = _iXUserOffset
         ConfigInfo.YUserOffset = _iYUserOffset
+        ConfigInfo.OpacityOptions = _eOpacityOptions
         Return ConfigInfo
     End Function
 

@@ -261,9 +261,8 @@ Public Class CSLMImage
     End Sub
 
     ''' <summary>
-    ''' Returns the stem only when the file name has exactly one dot, e.g. "star.png" gives "star".
-    ''' With no dot or several dots, as in "a.b.png", the whole sFile argument is returned, path
-    ''' included.
+    ''' Returns the file name without its last extension, e.g. "star.png" gives "star" and
+    ''' "a.b.png" gives "a.b". With no dot the whole sFile argument is returned, path included.
     ''' </summary>
     Friend Shared Function GetNameFromFile(ByVal sFile As String) As String
         '
@@ -274,8 +273,8 @@ Public Class CSLMImage
         Dim sNewName As String = FI.Name
         Dim sArray() As String = sNewName.Split(".")
 
-        If sArray.Length = 2 Then
-            Return sArray(0)
+        If sArray.Length >= 2 Then
+            Return sNewName.Substring(0, sNewName.LastIndexOf("."))
         Else
             Return sFile
         End If

@@ -354,6 +354,8 @@ Public Class ctlFillOptions
             cmdReRandomize.IsEnabled = chkRandomize.IsChecked
         End If
         CConfig.Config.Randomize = chkRandomize.IsChecked
+        ' The group keeps its own setting, which the box shows again when the group is chosen.
+        _ImageGroups.CurrentImageGroup.IsRandom = CConfig.Config.Randomize
 
         _Entry.TextEntry.ChangeRandomize(CConfig.Config.Randomize)
     End Sub
@@ -505,7 +507,7 @@ Public Class ctlFillOptions
                     _Entry.TextEntry.SetUserImageOffset(nudXOffset.Value, nudYOffset.Value)
                     sldXOffset.Value = nudXOffset.Value
                 Else
-                    CConfig.Config.LineSpacing = 0
+                    _Entry.TextEntry.SetUserImageOffset(0, If(nudYOffset.Value, 0))
                     ' An empty box puts the slider back to 0.
                     sldXOffset.Value = 0
                 End If
@@ -527,7 +529,7 @@ Public Class ctlFillOptions
                     _Entry.TextEntry.SetUserImageOffset(nudXOffset.Value, nudYOffset.Value)
                     sldYOffset.Value = nudYOffset.Value
                 Else
-                    CConfig.Config.LineSpacing = 0
+                    _Entry.TextEntry.SetUserImageOffset(If(nudXOffset.Value, 0), 0)
                     sldYOffset.Value = 0
                 End If
                 _Entry.TextEntry.RenderImage(True, True)

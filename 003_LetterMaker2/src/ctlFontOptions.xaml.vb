@@ -37,7 +37,7 @@ Public Class ctlFontOptions
 #Region "Public Methods"
     Public Sub LoadUserSettings(config As CConfigInfo) Implements IOutputOptionGroup.LoadUserSettings
         cmbOutputFont.SetByFamilyName(config.TextFont)
-        nudOutputFontSize.Value = config.SmoothImageFontSize
+        nudOutputFontSize.Value = If(config.UseSmoothLetters, config.SmoothImageFontSize, config.ClassicImageFontSize)
     End Sub
     Public Sub Init() Implements IOutputOptionGroup.Init
 

@@ -103,7 +103,7 @@ Public Class ctlImageOptions : Implements IOutputOptionGroup
 
     End Sub
     Private Sub HandleOpacityOptionsChange()
-        ' The item text, e.g. "80%", is passed as is to SetOpacityByText.
+        ' The item text, e.g. "Off No Fill", is passed as is to SetOpacityByText.
         Dim value As String = CType(cmbOpacityOptions.SelectedItem, ComboBoxItem).Content
 
         ' Folder creation is skipped in the designer.
@@ -112,7 +112,7 @@ Public Class ctlImageOptions : Implements IOutputOptionGroup
         End If
 
         CConfig.Config.SetOpacityByText(value)
-        If _ParentMain.Initing Then _Entry.TextEntry.ChangeOpacityOption(CConfig.Config.OpacityOptions)
+        If Not _ParentMain.Initing Then _Entry.TextEntry.ChangeOpacityOption(CConfig.Config.OpacityOptions)
 
         _ParentMain.RenderImage(True, True)
     End Sub

@@ -162,7 +162,7 @@ Public Class ctlSpacingOptions
 	Private Sub nudLineSpace_ValueChanged(ByVal sender As Object, ByVal e As RoutedEventArgs)
 		If _ParentMain.Initing = True Then Return
 		If _bSettingLineSpacing = True Then Return
-		_bSettingTracking = True
+		_bSettingLineSpacing = True
 
 		If nudLineSpace.Value.HasValue = True Then
 			' Global default or current line's offset, chosen by the option buttons as for
@@ -180,7 +180,7 @@ Public Class ctlSpacingOptions
 			sldLineSpacing.Value = 0
 		End If
 		_Entry.TextEntry.RenderImage(True, True)
-		_bSettingTracking = False
+		_bSettingLineSpacing = False
 
 	End Sub
 

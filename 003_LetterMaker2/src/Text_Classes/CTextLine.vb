@@ -149,7 +149,7 @@ Friend Class CTextLine
     ''' <summary>
     ''' Only letters with a rendered image count toward size. The baseline comes only from smooth
     ''' letters. Example: widths 10 and 12, global tracking 2, line tracking 1 gives 3+10+3+12 = 28,
-    ''' minus 1 = 27.
+    ''' minus 3 = 25.
     ''' </summary>
     Friend Sub CalcLineDimensions()
 
@@ -175,7 +175,7 @@ Friend Class CTextLine
             _dWidth = dTotalWidth
         Next
         'this is because we add the tracking after the last character, which is not correct and we must subtract it out
-        _dWidth -= Tracking
+        _dWidth -= (CConfig.Config.Tracking + Tracking)
     End Sub
 
     ''' <summary>

@@ -166,7 +166,7 @@ Public Class CTextEntry
             iEnd = iStart
         Else
             iStart = _EntryControl.GetLineIndexFromCharacterIndex(_Selection.GetCalcSelectionStart)
-            iEnd = _EntryControl.GetLineIndexFromCharacterIndex(_Selection.SelectionLength)
+            iEnd = _EntryControl.GetLineIndexFromCharacterIndex(_Selection.GetCalcSelectionStart + _Selection.SelectionLength - 1)
         End If
         Dim i As Integer
         For i = iStart To iEnd
@@ -1039,7 +1039,7 @@ Public Class CTextEntry
                 ' account for the line break inserted before them.
                 Dim OffSet As Integer = 1
                 Dim sText As String = _EntryControl.Text
-                If sText.Length > iIndex AndAlso Asc(sText.Substring(iIndex + 1, 1)) = 10 Then
+                If sText.Length > iIndex + 1 AndAlso Asc(sText.Substring(iIndex + 1, 1)) = 10 Then
                     OffSet += 1
                 End If
                 For Each LetterIndex As Integer In TextLine.LetterImages.Keys
