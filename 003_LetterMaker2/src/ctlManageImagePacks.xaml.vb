@@ -148,6 +148,7 @@ Partial Public Class ctlManageImagePacks
             cmdNewImagePack.AddHandler(ButtonDropDown.ClickEvent, New RoutedEventHandler(AddressOf cmdCreateNew_Click))
             cmbSelectImagePack.AddHandler(System.Windows.Controls.Primitives.Selector.SelectionChangedEvent, New SelectionChangedEventHandler(AddressOf cmbSelectImagePack_SelectionChanged))
             cmdSaveImagePack.AddHandler(ButtonDropDown.ClickEvent, New RoutedEventHandler(AddressOf cmdSaveImagePack_Click))
+            cmdDeleteImagePack.AddHandler(ButtonDropDown.ClickEvent, New RoutedEventHandler(AddressOf cmdDeleteImagePack_Click))
             cmdShowImageName.AddHandler(ButtonDropDown.CheckedEvent, New RoutedEventHandler(AddressOf cmdShowImageName_CheckedChanged))
             cmdShowImageName.AddHandler(ButtonDropDown.UncheckedEvent, New RoutedEventHandler(AddressOf cmdShowImageName_CheckedChanged))
             _ImagePacks = My.Application.ImagePacks
@@ -668,6 +669,23 @@ Partial Public Class ctlManageImagePacks
         SaveImagePack(True)
     End Sub
 
+    ''' <summary>
+    ''' Asks first, then removes the pack's file from the image packs folder and the pack from the
+    ''' program's pack list. Clearing the combo's list raises SelectionChanged with no pack, which
+    ''' disables the editing buttons.
+    ''' </summary>
+    Private Sub cmdDeleteImagePack_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If _CurrentImagePack IsNot Nothing AndAlso RMessageBox.R.MessageBox.Show("Are you sure you wish to delete Image Pack " & _CurrentImagePack.Name & "?", "Confirm Deletion", eMessageBoxButtonType.YesNo, eMessageBoxImage.Warning, True) = MessageBoxResult.Yes Then
+            ClearAllSelectedImages()
+            UnloadImages()
+            If _CurrentImagePack.File IsNot Nothing Then _CurrentImagePack.File.Delete()
+            _ImagePacks.ImagePackList.Remove(_CurrentImagePack.Name)
+            _CurrentImagePack = Nothing
+            SetPackList()
+            SetUpTagsToImage()
+        End If
+    End Sub
+
     Private Sub chkRALRAREXImagepack_CheckedChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
     End Sub
 
@@ -750,6 +768,8 @@ Partial Public Class ctlManageImagePacks
                                 _bIgnoreSelectionChange = True
                                 cmbSelectImagePack.SelectedItem = _CurrentImagePack
                                 _bIgnoreSelectionChange = False
+                                ' The current pack stays, with its unsaved edits.
+                                Exit Sub
                             Case MessageBoxResult.Yes
                                 SaveImagePack(False)
                         End Select

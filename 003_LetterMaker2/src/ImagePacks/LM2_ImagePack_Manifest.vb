@@ -465,9 +465,9 @@ Namespace ImagePacks
             ' BE was just copied from ECheckSum by CreateManifest. The key chosen here must match
             ' the flag that loading passes to GetImageLoadObjectFromPack.
             If _Manifest.BE Then
-                SLM = New CLetterMaker("<IMAGE-PACK-KEY-BE>")
+                SLM = New CLetterMaker("<PARTNER_IMAGE_PACK_KEY>")
             Else
-                SLM = New CLetterMaker("<IMAGE-PACK-KEY>")
+                SLM = New CLetterMaker("<IMAGE_PACK_KEY>")
             End If
             strResult = SLM.SupperLetter(xmlOutput.ToString)
             Return strResult
