@@ -35,8 +35,14 @@ Public MustInherit Class NumericInput
     End Event
 
     Protected Sub New(ByVal dMinimum As Double, ByVal dMaximum As Double)
+        SetRange(dMinimum, dMaximum)
+    End Sub
+
+    ''' <summary>Sets the range and brings the value into it.</summary>
+    Protected Sub SetRange(ByVal dMinimum As Double, ByVal dMaximum As Double)
         mMinimum = dMinimum
         mMaximum = dMaximum
+        If NumberValue.HasValue Then NumberValue = NumberValue
     End Sub
 
     Public Property Increment As Double
@@ -171,8 +177,7 @@ Public Class IntegerInput
             Return CInt(mMinimum)
         End Get
         Set(ByVal value As Integer)
-            mMinimum = value
-            If NumberValue.HasValue Then NumberValue = NumberValue
+            SetRange(value, mMaximum)
         End Set
     End Property
 
@@ -181,8 +186,7 @@ Public Class IntegerInput
             Return CInt(mMaximum)
         End Get
         Set(ByVal value As Integer)
-            mMaximum = value
-            If NumberValue.HasValue Then NumberValue = NumberValue
+            SetRange(mMinimum, value)
         End Set
     End Property
 
@@ -227,8 +231,7 @@ Public Class DoubleInput
             Return mMinimum
         End Get
         Set(ByVal value As Double)
-            mMinimum = value
-            If NumberValue.HasValue Then NumberValue = NumberValue
+            SetRange(value, mMaximum)
         End Set
     End Property
 
@@ -237,8 +240,7 @@ Public Class DoubleInput
             Return mMaximum
         End Get
         Set(ByVal value As Double)
-            mMaximum = value
-            If NumberValue.HasValue Then NumberValue = NumberValue
+            SetRange(mMinimum, value)
         End Set
     End Property
 
