@@ -1,5 +1,3 @@
-Imports System.Windows.Media
-
 ''' <summary>
 ''' Carries the swatch colour that ctlColorPick raises ColorSelected with.
 ''' </summary>

@@ -1,7 +1,3 @@
-Imports System.Linq
-Imports System.Windows.Controls
-Imports System.Windows.Media
-
 ''' <summary>
 ''' Lists the installed font families by name.
 ''' </summary>

@@ -1,7 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Input
-
 ''' <summary>
 ''' An editable list of font sizes; Text holds the size. FontSizeChanged is raised when a size is
 ''' picked from the list or typed and confirmed with Enter.

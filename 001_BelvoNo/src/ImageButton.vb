@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-
 ''' <summary>
 ''' A button showing a small image followed by a text.
 ''' </summary>

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Windows.Media.Imaging
 
 Namespace Global.RALRAREXCommon
     Public NotInheritable Class Image

@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Media
-
 ''' <summary>
 ''' A colour button with a drop-down ctlColorPick. Choosing a swatch sets SelectedColor and raises
 ''' ColorClicked; pressing the button raises ColorClicked again with the same colour.

@@ -1,3 +1,1 @@
-Imports System.Windows
-
 <Assembly: ThemeInfo(ResourceDictionaryLocation.None, ResourceDictionaryLocation.SourceAssembly)>

@@ -1,7 +1,5 @@
 ' Stand-in for the DevComponents.WpfDock library (not served by any package registry): the dock
 ' site, its panels and windows, written as plain WPF panels that lay the windows out side by side.
-Imports System.Windows
-Imports System.Windows.Controls
 
 Public Enum eDockVisualStyle
     Vista2008Silver

@@ -1,10 +1,6 @@
 ' Stand-in for the DevComponents.WpfEditors library (not served by any package registry): the
 ' colour picker and the editors' colour-scheme call.
 Imports System.Reflection
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
-Imports System.Windows.Shapes
 
 Public Enum eEditorsVisualStyle
     Office2007Black = 1

@@ -1,9 +1,6 @@
 ' Stand-in for the DevComponents.WpfEditors library (not served by any package registry): the
 ' number boxes, written as plain WPF text boxes.
 Imports System.Globalization
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Input
 
 ''' <summary>
 ''' A text box holding a number or nothing. Typing a number in range sets the value at once; the

@@ -1,6 +1,5 @@
 ' Stand-in for the DevComponents.WpfRibbon library (not served by any package registry): the
 ' ribbon button.
-Imports System.Windows
 Imports System.Windows.Controls.Primitives
 
 ''' <summary>

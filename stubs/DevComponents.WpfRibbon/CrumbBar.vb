@@ -1,8 +1,5 @@
 ' Stand-in for the DevComponents.WpfRibbon library (not served by any package registry): the
 ' breadcrumb bar.
-Imports System.Collections.Generic
-Imports System.Windows
-Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 
 Public Class CrumbBarSelectionChangedEventArgs

@@ -1,9 +1,6 @@
 ' Stand-in for the DevComponents.WpfRibbon library (not served by any package registry): the
 ' windows, ribbon parts and colour-scheme calls the program uses, written as plain WPF controls.
-Imports System.Windows
-Imports System.Windows.Controls
 Imports System.Windows.Markup
-Imports System.Windows.Media
 
 Public Enum eRibbonVisualStyle
     Office2007Black = 2
