@@ -102,6 +102,8 @@ Friend Class CLetterSelection
 
         _Start = Nothing
         _End = Nothing
+        _LastStart = Nothing
+        _lastEnd = Nothing
 
         For Each imgLetter As CLetterImage In SelectedImages
             imgLetter.Selected = False
@@ -139,14 +141,18 @@ Friend Class CLetterSelection
 		Dim iSelectEnd As Integer = 0
 
 		SelectedImages.Clear()
+		_Start = Nothing
 
-		' Every letter is flagged, so stale flags from an earlier selection need no reset.
+		' Every letter is flagged, so stale flags from an earlier selection need no reset. The
+		' endpoints are the first and last letters, so SelectionMade is True once any is found.
 		For Each line As CTextLine In _TextEntry.TextLines.Values
 			For Each iIndex As Integer In line.LetterImages.Keys
 				Dim imgLetter As CLetterImage = line.LetterImages(iIndex)
 
 				imgLetter.Selected = True
 				SelectedImages.Add(imgLetter)
+				If _Start Is Nothing Then _Start = New CLetterSelectPoint(line, imgLetter)
+				_End = New CLetterSelectPoint(line, imgLetter)
 
 				If iSelectStart > iIndex Then iSelectStart = iIndex
 				If iSelectEnd < iIndex Then iSelectEnd = iIndex

@@ -528,7 +528,9 @@ Public Class CTextEntry
         Next
 
         ' The bitmap reaches only to the furthest right and bottom edges, so the CDRAWSTART margin
-        ' appears on the left only. At 96 DPI, pixels equal device-independent units.
+        ' appears on the left only. At 96 DPI, pixels equal device-independent units. With no
+        ' letter image there is no bitmap.
+        If RenderList.Count = 0 Then Return Nothing
         Return New Windows.Media.Imaging.RenderTargetBitmap(CInt(dWidth), CInt(dHeight), 96, 96, Windows.Media.PixelFormats.Pbgra32)
     End Function
     ''' <summary>
@@ -543,6 +545,7 @@ Public Class CTextEntry
         Dim RT As Windows.Media.Imaging.RenderTargetBitmap
         Dim RenderList As New List(Of CLetterImage)
         RT = CalcImageDrawRects(RenderList)
+        If RT Is Nothing Then Return Nothing
 
         Dim DV As New DrawingVisual
         DrawingContext = DV.RenderOpen
@@ -683,10 +686,10 @@ Public Class CTextEntry
         If Not _bSupressProcessText Then
             Dim bCurserAtEnd As Boolean
             Dim bAllClear As Boolean
-            ' The fast path needs exactly one change that adds one character at the very end. For
-            ' example, "ab" becoming "abc" gives Offset 2 = 3 - 1. Typing in the middle, pasting
-            ' or deleting all take the other branches.
-            If e.Changes.Count = 1 AndAlso e.Changes(0).AddedLength = 1 AndAlso e.Changes(0).Offset = _EntryControl.Text.Length - 1 Then
+            ' The fast path needs exactly one change that adds one character at the very end and
+            ' removes nothing. For example, "ab" becoming "abc" gives Offset 2 = 3 - 1. Typing in
+            ' the middle or over a selection, pasting or deleting all take the other branches.
+            If e.Changes.Count = 1 AndAlso e.Changes(0).AddedLength = 1 AndAlso e.Changes(0).RemovedLength = 0 AndAlso e.Changes(0).Offset = _EntryControl.Text.Length - 1 Then
                 bCurserAtEnd = True
             Else
                 bCurserAtEnd = False
@@ -1111,6 +1114,8 @@ Public Class CTextEntry
     ''' Trimmed, and TrimmedChanged fires only on a change from True to False.
     ''' </summary>
     Private Sub txtCreate_TextChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
+        ' The selected positions no longer match the new text.
+        _Selection.ClearSlection()
         ProcessText(e)
         RenderImage((_RenderItems.Count = 0), True)
         _RenderItems.Clear()

@@ -623,8 +623,9 @@ Namespace Text_Classes
     Private Sub CutText()
 
       Dim sCutText As String
-      ' Uses the text entry's selection, not the TextBox's. Start plus length must lie within
-      ' Text, or Substring throws.
+      ' Uses the text entry's selection, not the TextBox's. Without one the clipboard is left
+      ' alone.
+      If Not Me._TextEntry.Selection.SelectionMade Then Exit Sub
       sCutText = Me.Text.Substring(Me._TextEntry.Selection.SelectionStart, Me._TextEntry.Selection.SelectionLength)
       Clipboard.SetText(sCutText)
       Me.Text = Me.Text.Remove(Me._TextEntry.Selection.SelectionStart, Me._TextEntry.Selection.SelectionLength)
@@ -634,6 +635,7 @@ Namespace Text_Classes
     Private Sub CopyText()
 
       Dim sCopyText As String
+      If Not Me._TextEntry.Selection.SelectionMade Then Exit Sub
       sCopyText = Me.Text.Substring(Me._TextEntry.Selection.SelectionStart, Me._TextEntry.Selection.SelectionLength)
       Clipboard.SetText(sCopyText)
 
@@ -646,6 +648,8 @@ Namespace Text_Classes
       Dim sCurrentText As String = Me.Text
       Dim ChangeLength As Integer = 0
       Dim iNewtextLength As Integer = 0
+      ' With nothing selected the text goes in at the caret.
+      If Not Me._TextEntry.Selection.SelectionMade Then Me._TextEntry.Selection.SelectionStart = Me.CaretIndex
       Dim iLastSelStart As Integer = Me._TextEntry.Selection.SelectionStart
 
 
@@ -895,6 +899,12 @@ Namespace Text_Classes
     Protected Overrides Sub OnMouseDoubleClick(e As MouseButtonEventArgs)
       'if we doulbe click select all
       Me._TextEntry.SelectAll()
+      ' The mouse-up that ends the double-click must not hit-test a new start, and the TextBox
+      ' selection follows all letters.
+      Me._MouseDown.X = Double.MinValue
+      If Me._TextEntry.Selection.SelectionMade Then
+        Me.Select(Me._TextEntry.Selection.SelectionStart, Me._TextEntry.Selection.SelectionLength)
+      End If
       MyBase.OnMouseDoubleClick(e)
     End Sub
 
