@@ -44,6 +44,7 @@ Public Class CConfig
         Dim ser As New XmlSerializer(GetType(CConfigInfo))
         Dim reader As New StreamReader(sFile)
         _Config = ser.Deserialize(reader)
+        reader.Close()
         _SavedConfig = _Config.Clone
     End Sub
     Friend Shared Function CheckCreateImagePackFolder() As Boolean

@@ -138,6 +138,9 @@ Public Class ctlImageOptions : Implements IOutputOptionGroup
 
         _DropDownIgnoreTimer.Start()
     End Sub
+    Private Sub _DropDownIgnoreTimer_Tick(sender As Object, e As EventArgs) Handles _DropDownIgnoreTimer.Tick
+        _DropDownIgnoreTimer.Stop()
+    End Sub
     ''' <summary>
     ''' The selection is reapplied on close only if SelectionChanged has not started the timer, so
     ''' one choice is not applied twice.

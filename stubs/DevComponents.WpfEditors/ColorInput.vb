@@ -13,8 +13,9 @@ Public Class EditColors
 End Class
 
 ''' <summary>
-''' A drop-down of the named colours and "(None)"; Value is Nothing for none. A colour set from
-''' code that has no entry yet is added to the list. ValueChanged is raised on every change.
+''' A drop-down of the named colours. Value is Nothing while none is selected, which only code
+''' can set. A colour set from code that has no entry yet is added to the list. ValueChanged is
+''' raised on every change.
 ''' </summary>
 Public Class ColorInput
     Inherits ComboBox
@@ -34,11 +35,9 @@ Public Class ColorInput
     End Event
 
     Public Sub New()
-        Items.Add(New ComboBoxItem With {.Content = "(None)"})
         For Each oProperty As PropertyInfo In GetType(Colors).GetProperties(BindingFlags.Public Or BindingFlags.Static)
             AddColor(CType(oProperty.GetValue(Nothing, Nothing), Color), oProperty.Name)
         Next
-        SelectedIndex = 0
     End Sub
 
     Private Function AddColor(ByVal clr As Color, ByVal sName As String) As ComboBoxItem
@@ -53,16 +52,16 @@ Public Class ColorInput
     Public Property Value As Color?
         Get
             Dim oItem As ComboBoxItem = TryCast(SelectedItem, ComboBoxItem)
-            If oItem Is Nothing OrElse oItem.Tag Is Nothing Then Return Nothing
+            If oItem Is Nothing Then Return Nothing
             Return CType(oItem.Tag, Color)
         End Get
         Set(ByVal value As Color?)
             If Not value.HasValue Then
-                SelectedIndex = 0
+                SelectedIndex = -1
                 Return
             End If
             For Each oItem As ComboBoxItem In Items
-                If oItem.Tag IsNot Nothing AndAlso CType(oItem.Tag, Color) = value.Value Then
+                If CType(oItem.Tag, Color) = value.Value Then
                     SelectedItem = oItem
                     Return
                 End If
