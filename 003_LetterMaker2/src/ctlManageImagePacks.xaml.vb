@@ -775,6 +775,8 @@ Partial Public Class ctlManageImagePacks
                         End Select
                     End If
                     Dim iTMemory As ULong = My.Computer.Info.TotalPhysicalMemory
+                    ' The selected images belong to the pack being unloaded.
+                    ClearAllSelectedImages()
                     UnloadImages()
                 End If
                 grdTags.IsEnabled = True
@@ -788,6 +790,7 @@ Partial Public Class ctlManageImagePacks
                 chkRALRAREXImagepack.IsChecked = _CurrentImagePack.ECheckSum
             End If
             SetCanModify()
+            SetUpTagsToImage()
             cmdAddImageFile.IsEnabled = CanModify
             cmdDeleteImageFile.IsEnabled = CanModify
             ' Showing names is read-only, so it needs only a selection and is not locked like the

@@ -52,6 +52,7 @@ Namespace ImagePacks
         End Sub
         Public Sub New(ByVal Name As String)
             _sName = Name
+            _Manifest = New CImagePackManifest(Me)
         End Sub
 #End Region
 
@@ -257,8 +258,8 @@ Namespace ImagePacks
         End Sub
         ''' <summary>
         ''' Errors are shown to the user, not thrown. If the manifest entry is missing or
-        ''' unreadable, _Manifest keeps its earlier value, which is Nothing for a new pack, and the
-        ''' warning below appears. Name and ECheckSum are taken from the manifest.
+        ''' unreadable, _Manifest keeps its earlier value, which is Nothing for a pack not yet read,
+        ''' and the warning below appears. Name and ECheckSum are taken from the manifest.
         ''' </summary>
         Friend Sub LoadManifestFromFile(ByVal File As FileInfo)
             Try
