@@ -37,9 +37,8 @@ Public Class RALRAREXComboBox
                                   e.Text &
                                   Microsoft.VisualBasic.Right(Text, removeAfter)
                 Else
-                    ' An empty candidate matches every item, so the first keystroke passes if
-                    ' Items is non-empty; with no items all input is refused.
-                    displayText = Text
+                    ' The first keystroke is checked like every later one.
+                    displayText = e.Text
                 End If
 
                 noMatch = False

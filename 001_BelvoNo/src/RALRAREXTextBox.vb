@@ -466,7 +466,7 @@ Public Class RALRAREXTextBox
     ''' <summary>
     ''' Returns True to block. Codes 48 to 57 (digits) pass only when the text does not start
     ''' with "O". The letters of "Open" pass only at their own 1-based position, with "O" or "o"
-    ''' at position 1, and a space passes anywhere.
+    ''' at position 1, and a space or backspace (8) passes anywhere.
     ''' </summary>
     Private Function CheckforOpen(ByVal iKey As Integer, ByVal iCurrentPos As Integer, ByVal binKeyPress As Boolean) As Boolean
         Dim bRetVal As Boolean = False
@@ -509,7 +509,7 @@ Public Class RALRAREXTextBox
                 Else
                     Return True
                 End If
-            Case Key.Back      'backspace
+            Case 8      'backspace
                 Return False
             Case 32
                 Return False
@@ -831,13 +831,14 @@ Public Class RALRAREXTextBox
                     If e.Handled = False Then e.Handled = HandleAllows(e.Key.ToString)
                     If e.Handled = False Then e.Handled = HandleProhibitChars(e.Key.ToString)
                 Case Else
+                    ' The number and year rules check the character the key types, at its
+                    ' 1-based position. A key that types none passes unchecked.
+                    Dim sTyped As String = GetTypedChar(e)
                     Select Case mFilters.SpecialEntry
                         Case Filters.Specials.YearOrOpen
-                            ' AscW takes the first character of the key name, and the position
-                            ' passed is 1-based.
-                            e.Handled = CheckforOpen(AscW(e.Key.ToString), SelectionStart + 1, True)
+                            If sTyped IsNot Nothing Then e.Handled = CheckforOpen(AscW(sTyped), SelectionStart + 1, True)
                         Case Filters.Specials.RealNumbersOnly
-                            e.Handled = Filters.ProcessRealNum(Me.Text, e.Key.ToString, SelectionStart + 1, True, mFilters.AllowMinus)
+                            If sTyped IsNot Nothing Then e.Handled = Filters.ProcessRealNum(Me.Text, sTyped, SelectionStart + 1, True, mFilters.AllowMinus)
                         Case Filters.Specials.TrueAndFalse
                             ' Every key is swallowed in this mode, and HandleTrueFalse writes
                             ' the full value itself. A matching letter sets bTrueFalseRepeat,
@@ -849,7 +850,7 @@ Public Class RALRAREXTextBox
                                 bTrueFalseRepeat = True
                             End If
                         Case Filters.Specials.WholeNumbersOnly
-                            e.Handled = ProcessWholeNum(e.Key.ToString, SelectionStart + 1)
+                            If sTyped IsNot Nothing Then e.Handled = ProcessWholeNum(sTyped, SelectionStart + 1)
                     End Select
             End Select
             ' e.Handled True here means the key was blocked.
@@ -870,6 +871,37 @@ Public Class RALRAREXTextBox
         mbSupressError = False
 
     End Sub
+    ''' <summary>
+    ''' The character a key types, as far as the number and year rules tell characters apart:
+    ''' digits from the top row and the number pad, "." and "-", space, letters in the case they
+    ''' are typed, and ChrW(8) for Backspace. Any other key that types a character gives ChrW(0),
+    ''' which no rule accepts. A key that types none, or one held with Ctrl or Alt, gives Nothing.
+    ''' </summary>
+    Private Shared Function GetTypedChar(ByVal e As System.Windows.Input.KeyEventArgs) As String
+        Dim bShift As Boolean = (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift
+        If (Keyboard.Modifiers And (ModifierKeys.Control Or ModifierKeys.Alt)) <> 0 Then Return Nothing
+        Select Case e.Key
+            Case Key.D0 To Key.D9
+                If Not bShift Then Return CStr(e.Key - Key.D0)
+            Case Key.NumPad0 To Key.NumPad9
+                Return CStr(e.Key - Key.NumPad0)
+            Case Key.A To Key.Z
+                If bShift Xor Keyboard.IsKeyToggled(Key.CapsLock) Then Return e.Key.ToString
+                Return e.Key.ToString.ToLower
+            Case Key.OemPeriod, Key.Decimal
+                If Not bShift OrElse e.Key = Key.Decimal Then Return "."
+            Case Key.OemMinus, Key.Subtract
+                If Not bShift OrElse e.Key = Key.Subtract Then Return "-"
+            Case Key.Space
+                Return " "
+            Case Key.Back
+                Return ChrW(8)
+            Case Key.Oem1 To Key.Oem102, Key.Multiply, Key.Add, Key.Divide, Key.Separator
+            Case Else
+                Return Nothing
+        End Select
+        Return ChrW(0)
+    End Function
     Private Sub FilterTextBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
         ' Records the current background so later flashes and text passes restore this colour
         ' instead of white.

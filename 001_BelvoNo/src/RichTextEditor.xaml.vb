@@ -343,9 +343,10 @@ Public Class RichTextEditor
     End Sub
 
     Private Sub UserControl_LostFocus(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        ' LostFocus bubbles up from child elements, so focus moving from the text box to a toolbar
-        ' control also writes the document back to RTF.
-        RTF = GetRTF()
+        ' LostFocus bubbles up from child elements. The document is written back to RTF only once
+        ' focus has left the editor, because writing a changed RTF reloads the document and drops
+        ' the selection that the toolbar works on.
+        If Not Me.IsKeyboardFocusWithin Then RTF = GetRTF()
     End Sub
 
     Private Sub grdRTF_SizeChanged(sender As System.Object, e As System.Windows.SizeChangedEventArgs)
