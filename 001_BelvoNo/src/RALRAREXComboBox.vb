@@ -29,17 +29,13 @@ Public Class RALRAREXComboBox
                 removeBefore = 0
                 Dim removeAfter As Integer
 
-                If Text.Length > 0 Then
-                    ' With Text "abcd", SelectionStart 1, SelectionLength 2: removeAfter is 1,
-                    ' giving "a" & e.Text & "d", so typing replaces the selection.
-                    removeAfter = Text.Length - tb.SelectionLength - tb.SelectionStart
-                    displayText = Microsoft.VisualBasic.Left(Text, tb.SelectionStart) &
-                                  e.Text &
-                                  Microsoft.VisualBasic.Right(Text, removeAfter)
-                Else
-                    ' The first keystroke is checked like every later one.
-                    displayText = e.Text
-                End If
+                ' With Text "abcd", SelectionStart 1, SelectionLength 2: removeAfter is 1,
+                ' giving "a" & e.Text & "d", so typing replaces the selection. An empty box
+                ' gives e.Text alone, so the first keystroke is checked like every later one.
+                removeAfter = Text.Length - tb.SelectionLength - tb.SelectionStart
+                displayText = Microsoft.VisualBasic.Left(Text, tb.SelectionStart) &
+                              e.Text &
+                              Microsoft.VisualBasic.Right(Text, removeAfter)
 
                 noMatch = False
                 For Each item As Object In Items

@@ -672,7 +672,7 @@ Partial Public Class ctlManageImagePacks
     ''' <summary>
     ''' Asks first, then removes the pack's file from the image packs folder and the pack from the
     ''' program's pack list. Clearing the combo's list raises SelectionChanged with no pack, which
-    ''' disables the editing buttons.
+    ''' disables the editing buttons and empties the tag lists.
     ''' </summary>
     Private Sub cmdDeleteImagePack_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If _CurrentImagePack IsNot Nothing AndAlso RMessageBox.R.MessageBox.Show("Are you sure you wish to delete Image Pack " & _CurrentImagePack.Name & "?", "Confirm Deletion", eMessageBoxButtonType.YesNo, eMessageBoxImage.Warning, True) = MessageBoxResult.Yes Then
@@ -682,7 +682,6 @@ Partial Public Class ctlManageImagePacks
             _ImagePacks.ImagePackList.Remove(_CurrentImagePack.Name)
             _CurrentImagePack = Nothing
             SetPackList()
-            SetUpTagsToImage()
         End If
     End Sub
 
