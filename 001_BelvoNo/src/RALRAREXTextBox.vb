@@ -399,7 +399,8 @@ Public Class RALRAREXTextBox
 
                 Text = strNewText
                 FlashBackground()
-                SelectionStart = OldPosition()
+                ' The saved caret stands after the typed character, which is gone now.
+                SelectionStart = Math.Max(OldPosition() - 1, 0)
                 RaiseEvent TextBlocked(strRejectedChars)
             Else
                 ' Only a pass not started by this control's own write records the accepted
@@ -518,11 +519,10 @@ Public Class RALRAREXTextBox
         End Select
     End Function
     ''' <summary>
-    ''' Returns True to reject a digit whose side of the point is over its limit. The length
-    ''' measured is that of the whole side in the current Text, not the digit's place in it.
-    ''' Example: Text "12345" with NumLeftDecimal 4 and no point gives 4 &gt;= 5 false, so True.
-    ''' Text "1.234" with NumRightDecimal 2 has the fraction "234" of length 3 &gt; 2, so digits
-    ''' at positions 3 to 5 return True.
+    ''' Returns True to reject a digit whose place on its side of the point is past that side's
+    ''' limit, so only the extra digits go and the rest of the number stays.
+    ''' Example: Text "12345" with NumLeftDecimal 4 and no point rejects position 5 only.
+    ''' Text "1.234" with NumRightDecimal 2 rejects the third place after the point, position 5.
     ''' </summary>
     Private Function ProcessPositionMaxs(ByVal Keychar As Char, ByVal intPosition As Integer, ByVal binKeyPress As Boolean) As Boolean
         Dim iDecimal As Integer = 0
@@ -533,17 +533,17 @@ Public Class RALRAREXTextBox
         If intPosition > iDecimal And iDecimal > 0 Then
             ' The right side is checked only once at least two characters follow the point.
             If Me.Text.Length > iDecimal + 1 Then
-                If Mid(Me.Text, iDecimal + 1, Me.Text.Length - iDecimal).Length > mFilters.NumRightDecimal Then Return True
+                If intPosition - iDecimal > mFilters.NumRightDecimal Then Return True
                 Return False
             End If
         Else
             ' InStr returns 0 when there is no point, so this test is false and the whole text
             ' counts as the left side.
             If iDecimal - 1 >= 0 Then
-                If Mid(Me.Text, 1, iDecimal - 1).Length > mFilters.NumLeftDecimal Then Return True
+                If intPosition > mFilters.NumLeftDecimal Then Return True
                 Return False
             Else
-                If mFilters.NumLeftDecimal >= Me.Text.Length Then Return False
+                If mFilters.NumLeftDecimal >= intPosition Then Return False
                 Return True
             End If
         End If
@@ -581,8 +581,9 @@ Public Class RALRAREXTextBox
     End Function
     ''' <summary>
     ''' Returns True to reject. binKeyPress False means the per-character TextChanged pass; True
-    ''' means a call from KeyDown with the key name in Keychar. A first letter matching
-    ''' TrueValue or FalseValue, compared without case, replaces the whole text with that value.
+    ''' means a call from KeyDown with the key name, or ChrW(8) for Backspace, in Keychar. A first
+    ''' letter matching TrueValue or FalseValue, compared without case, replaces the whole text
+    ''' with that value.
     ''' If both values share a first letter, TrueValue wins.
     ''' </summary>
     Private Function HandleTrueFalse(ByVal Keychar As String, ByVal intPosition As Integer, ByVal binKeyPress As Boolean) As Boolean
@@ -842,9 +843,10 @@ Public Class RALRAREXTextBox
                         Case Filters.Specials.TrueAndFalse
                             ' Every key is swallowed in this mode, and HandleTrueFalse writes
                             ' the full value itself. A matching letter sets bTrueFalseRepeat,
-                            ' so no flash or TextBlocked follows.
+                            ' so no flash or TextBlocked follows. Backspace goes in as ChrW(8),
+                            ' which clears the field.
                             e.Handled = True
-                            If HandleTrueFalse(e.Key.ToString, SelectionStart, True) Then
+                            If HandleTrueFalse(If(e.Key = Key.Back, ChrW(8), e.Key.ToString), SelectionStart, True) Then
                                 bTrueFalseRepeat = False
                             Else
                                 bTrueFalseRepeat = True

@@ -195,7 +195,7 @@ Public Class RichTextEditor
         Dim textRange As New TextRange(rtfEntry.Document.ContentStart, rtfEntry.Document.ContentEnd)
 
         textRange.ClearAllProperties()
-
+        textRange.Text = String.Empty
 
     End Sub
     Private Sub SetSizeRTFToContainer()
@@ -295,7 +295,8 @@ Public Class RichTextEditor
 
         If oval Is DependencyProperty.UnsetValue Then
             Dim oRange As New TextRange(rtfEntry.Selection.Start, rtfEntry.Selection.Start)
-            MessageBox.Show(oRange.GetPropertyValue(TextElement.BackgroundProperty).ToString)
+            ' Text with no background gives Nothing, shown as an empty message.
+            MessageBox.Show(Convert.ToString(oRange.GetPropertyValue(TextElement.BackgroundProperty)))
 
         Else
 

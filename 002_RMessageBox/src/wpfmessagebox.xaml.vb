@@ -75,10 +75,14 @@ Partial Public Class wpfMessageBox
 
         ' The bitmap only provides a GDI+ surface for measuring, and MeasureString is not clipped
         ' to its 600 by 100 size.
-        Dim g As Graphics = Graphics.FromImage(New Bitmap(600, 100))
+        Dim bmp As New Bitmap(600, 100)
+        Dim g As Graphics = Graphics.FromImage(bmp)
         Dim f As New Font(lblMessage.FontFamily.FamilyNames.Values(0), lblMessage.FontSize)
         Dim fStringBoundaries As SizeF
         fStringBoundaries = g.MeasureString(sLongestString, f)
+        f.Dispose()
+        g.Dispose()
+        bmp.Dispose()
         Dim fLabelWidth As Double
         fLabelWidth = fStringBoundaries.Width
 
