@@ -569,6 +569,8 @@ Public Class CConfigInfo
         _cOutlineColor = ConfigInfo.OutlineColor
 
         _iTracking = ConfigInfo.Tracking
+        _bRandomize = ConfigInfo.Randomize
+        _iLineSpacing = ConfigInfo.LineSpacing
 
         _bUnderline = ConfigInfo.Underline
         _bItalic = ConfigInfo.Italic
@@ -586,9 +588,12 @@ Public Class CConfigInfo
         _bUseBlur = ConfigInfo._bUseBlur
         _bUseGlow = ConfigInfo._bUseGlow
         _dBlurRadius = ConfigInfo._dBlurRadius
+        _dGlowRadius = ConfigInfo._dGlowRadius
+        _cGlowColor = ConfigInfo._cGlowColor
 
         _iXUserOffset = ConfigInfo._iXUserOffset
         _iYUserOffset = ConfigInfo._iYUserOffset
+        _eOpacityOptions = ConfigInfo._eOpacityOptions
 
     End Sub
 

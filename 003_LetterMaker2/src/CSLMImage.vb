@@ -163,14 +163,14 @@ Public Class CSLMImage
 #Region "Internal Methods"
 
     ''' <summary>
-    ''' Assigning Image first adds the default tags for the copied bitmap, then the source tags are
-    ''' appended. Name is set before any handler can be attached, so NameChanged reaches no one.
+    ''' Assigning Image first adds the default tags for the copied bitmap, then the source tags it
+    ''' lacks are appended. Name is set before any handler can be attached, so NameChanged reaches no one.
     ''' </summary>
     Friend Function Clone() As CSLMImage
         Dim newImage As New CSLMImage
 
         newImage.Image = _Image.Clone
-        newImage.Tags.AddRange(_Tags)
+        newImage.Tags.AddRange(_Tags.Except(newImage.Tags).ToList)
         newImage._SizeTag = _SizeTag
         newImage.Name = _sName
         newImage.ImagePackName = _sImagePackName
@@ -317,14 +317,16 @@ Public Class CSLMImage
 
         Dim stream As IO.Stream = _Image.StreamSource
 
-        ' Stays Nothing when the image was not built from a stream, such as one loaded by URI, or
-        ' when the stream is empty. Position is reset so repeated calls read the whole stream.
+        ' An image not built from a stream, such as one loaded by URI, or with an empty stream, is
+        ' encoded as PNG instead. Position is reset so repeated calls read the whole stream.
         Dim buffer As Byte() = Nothing
 
         If Not (stream Is Nothing) AndAlso (stream.Length > 0) Then
             stream.Position = 0
             Dim reader As IO.BinaryReader = New IO.BinaryReader(stream)
             buffer = reader.ReadBytes(CType(stream.Length, Integer))
+        Else
+            buffer = ImageConverter.BitmapImageToBytes(_Image)
         End If
 
         Return buffer

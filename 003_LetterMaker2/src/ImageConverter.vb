@@ -29,6 +29,9 @@ Public Class ImageConverter
   Public Shared Function BitmapImageToBytes(ByVal bm As BitmapImage) As Byte()
     Dim Img As New Image()
     Img.Source = bm
+    ' Laid out at the bitmap's own size, so the render below draws the picture.
+    Img.Measure(New Size(bm.Width, bm.Height))
+    Img.Arrange(New Rect(New Size(bm.Width, bm.Height)))
 
     'Convert to bitmapSource via rendertarget 
     Dim renderTarget As New RenderTargetBitmap(bm.PixelWidth, bm.PixelHeight, _

@@ -95,7 +95,8 @@ Public Class ctlEffects
             CConfig.Config.UseBlur = True
             CConfig.Config.UseGlow = False
             chkUseGlow.IsChecked = False
-            _Entry.TextEntry.SetBlurRadius(nudBlurRadius.Value.Value)
+            ' An empty radius box counts as 0, as in nudBlurRadius_ValueChanged.
+            _Entry.TextEntry.SetBlurRadius(If(nudBlurRadius.Value, 0))
             SetGlowBlurOptions()
             _bSettingOption = False
         End If

@@ -223,9 +223,14 @@ Public Class ctlFillOptions
                 _ImageGroups.CurrentImageGroup.Name = IPack.ImagePackName
                 _ImageGroups.GroupList.Add(IPack.ImagePackName, _ImageGroups.CurrentImageGroup)
                 ' Setting the source to Nothing first makes the combo re-read the list, so the
-                ' newly named group shows up.
+                ' newly named group shows up. That clears the selection, so the group being
+                ' switched to is put back, without starting a second switch.
+                Dim SelectedGroup As Object = cmbImageGrouping.SelectedItem
                 cmbImageGrouping.ItemsSource = Nothing ' this resets it so it takes the added SLMImages
                 cmbImageGrouping.ItemsSource = _ImageGroups.GroupList.Values
+                _bIgnoreSelection = True
+                cmbImageGrouping.SelectedItem = SelectedGroup
+                _bIgnoreSelection = False
                 CConfig.Config.SelectionImageGroup = _ImageGroups.CurrentImageGroup.Name
 
             Else

@@ -342,9 +342,10 @@ Partial Public Class ctlManageImagePacks
         Dim strName As String = ImageLoadObject.FileName.ToLower
         Dim SLMImage As CSLMImage
         ' A file whose name is already in the pack reuses the existing image instead of adding a
-        ' duplicate.
+        ' duplicate, and its load object is done with.
         If _CurrentImagePack.ImageList.ContainsKey(strName) Then
             SLMImage = _CurrentImagePack.ImageList(strName)
+            ImageLoadObject.Dispose()
         Else
             SLMImage = New CSLMImage(ImageLoadObject)
             InsureUniqueName(SLMImage)
@@ -361,9 +362,12 @@ Partial Public Class ctlManageImagePacks
             End SyncLock
         End If
 
-        AddHandler SLMImage.ImageControl.MouseDown, AddressOf ctlImage_MouseDown
-        SetImageDisplayType(SLMImage.ImageControl)
-        wpImages.Children.Add(SLMImage.ImageControl)
+        ' A reused image may already be shown, with its handler attached.
+        If Not wpImages.Children.Contains(SLMImage.ImageControl) Then
+            AddHandler SLMImage.ImageControl.MouseDown, AddressOf ctlImage_MouseDown
+            SetImageDisplayType(SLMImage.ImageControl)
+            wpImages.Children.Add(SLMImage.ImageControl)
+        End If
         svImages.ScrollToBottom()
         SyncLock _ProgressForm
             If _ProgressForm IsNot Nothing Then
@@ -486,6 +490,9 @@ Partial Public Class ctlManageImagePacks
                     Next
                 End If
                 wpImages.Children.Remove(cImage)
+                ' Released as UnloadImages does, which walks only the images still shown.
+                RemoveHandler cImage.MouseDown, AddressOf ctlImage_MouseDown
+                cImage.Dispose()
             Next
             _SelectedImages.Clear()
             _LastSelectedImage = Nothing
@@ -650,16 +657,16 @@ Partial Public Class ctlManageImagePacks
             If _ImagePacks.ImagePackList.ContainsKey(fNewIM.ImagePackName) Then
                 RMessageBox.R.MessageBox.Show("Image Pack " & fNewIM.ImagePackName & " Already Exists", "Add Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Exclaimation, True)
             Else
-                wpImages.Children.Clear()
-                _CurrentImagePack = New ImagePacks.CImagePack(fNewIM.ImagePackName)
-                _ImagePacks.ImagePackList.Add(fNewIM.ImagePackName, _CurrentImagePack)
+                Dim NewImagePack As New ImagePacks.CImagePack(fNewIM.ImagePackName)
+                _ImagePacks.ImagePackList.Add(fNewIM.ImagePackName, NewImagePack)
                 SetPackList()
                 ' The flag stops SetControlsToCurrentImagePack from loading images for the new,
                 ' empty pack. Setting SelectedItem raises SelectionChanged synchronously, so the
-                ' flag must wrap that assignment.
+                ' flag must wrap that assignment. The pack being left is still current there, so
+                ' it is offered for saving and its images are unloaded.
                 _bCreatingnewImagePack = True
                 'this will cause the signal of old item delete and handled in the cmbSelectImagePack_SelectionChanged
-                cmbSelectImagePack.SelectedItem = _CurrentImagePack
+                cmbSelectImagePack.SelectedItem = NewImagePack
                 _bCreatingnewImagePack = False
             End If
         End If
@@ -919,9 +926,16 @@ Partial Public Class ctlManageImagePacks
             Do While _bAddingImage
                 Thread.Sleep(10)
             Loop
+            ' CancelAnyWork stops the load before the next file.
+            If _bwLoadImagesFromFile.CancellationPending Then
+                e.Cancel = True
+                Exit For
+            End If
             Dim sName As String = sFiles(i)
             ' Progress is the 1-based file index, not a percentage. For 3 files it reports 1, 2,
-            ' 3, matching the progress form Max set to the file count.
+            ' 3, matching the progress form Max set to the file count. The flag is raised here,
+            ' before the image is queued, and AddImageToPackFromFile lowers it once placed.
+            _bAddingImage = True
             _bwLoadImagesFromFile.ReportProgress(i + 1, CSLMImage.GetImageLoadObjectFromFile(sName))
         Next
         ' Waits for the last queued image to be placed before returning, so RunWorkerCompleted and
@@ -961,12 +975,18 @@ Partial Public Class ctlManageImagePacks
                     Do While _bAddingImage
                         Thread.Sleep(2)
                     Loop
+                    ' CancelAnyWork stops the read before the next image.
+                    If _bwLoadImagesFromPack.CancellationPending Then
+                        e.Cancel = True
+                        Exit Do
+                    End If
                     zLocalHead = ZipReader.ReadItemLocalHeader()
                     ' The manifest entry is not an image. Its data is read and discarded so the
                     ' reader can move on to the next local header.
                     If zLocalHead IsNot Nothing AndAlso zLocalHead.FileName <> "\Manifest.xml" Then
                         iCount += 1
-                        _bwLoadImagesFromPack.ReportProgress(iCount + 1, CSLMImage.GetImageLoadObjectFromPack(ZipReader, _CurrentImagePack.ECheckSum))
+                        _bAddingImage = True
+                        _bwLoadImagesFromPack.ReportProgress(iCount, CSLMImage.GetImageLoadObjectFromPack(ZipReader, _CurrentImagePack.ECheckSum))
                     Else
                         ' In VB, New Byte(iSize) gives iSize + 1 elements, and reads ask for iSize
                         ' bytes at a time.
@@ -981,8 +1001,8 @@ Partial Public Class ctlManageImagePacks
 
                 ' Keeps the pack locked and the zip stream open until the UI thread has placed as
                 ' many images as the manifest lists, because placement is queued through the
-                ' Dispatcher and lags behind the reads.
-                Do While Not _iUpdateCounter = _CurrentImagePack.Manifest.ImageList.Count
+                ' Dispatcher and lags behind the reads. A cancelled read placed fewer and does not wait.
+                Do While Not _iUpdateCounter = _CurrentImagePack.Manifest.ImageList.Count AndAlso Not e.Cancel
                     Thread.Sleep(10)
                 Loop
                 zLocalHead = Nothing

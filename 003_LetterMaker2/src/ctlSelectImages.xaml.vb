@@ -220,6 +220,8 @@ Public Class ctlSelectImages
         Next
     End Sub
     Private Sub LoadImagesFromPacks()
+        ' A load still running keeps its worker and its images; a second press waits for it.
+        If _bwLoadImagesFromPack IsNot Nothing AndAlso _bwLoadImagesFromPack.IsBusy Then Exit Sub
         UnloadImages()
         ' Clicks are blocked while images arrive one at a time; WorkComplete turns hit testing
         ' back on.
@@ -394,7 +396,8 @@ Public Class ctlSelectImages
                 ' False keeps the anchor, so repeated Shift-clicks extend from the same starting
                 ' image.
                 ClearAllSelectedImages(False)
-                If _LastSelectedImage Is Nothing Then _LastSelectedImage = imgSender
+                ' An anchor no longer shown, after a reload or a new tag path, is replaced too.
+                If _LastSelectedImage Is Nothing OrElse Not wpImages.Children.Contains(_LastSelectedImage) Then _LastSelectedImage = imgSender
                 Dim iLastIndex As Integer = wpImages.Children.IndexOf(_LastSelectedImage)
                 Dim iNewIndex As Integer = wpImages.Children.IndexOf(imgSender)
                 Dim iStep As Integer
@@ -467,7 +470,7 @@ Public Class ctlSelectImages
     Private Sub svImages_KeyUp(ByVal sender As System.Object, ByVal e As KeyEventArgs)
 
         ' KeyUp fires when A is released, so Ctrl must still be held at that moment.
-        If e.Key = Key.A AndAlso Keyboard.IsKeyDown(Key.LeftCtrl) Then
+        If e.Key = Key.A AndAlso (Keyboard.IsKeyDown(Key.LeftCtrl) OrElse Keyboard.IsKeyDown(Key.RightCtrl)) Then
             SelectAllImages()
         End If
     End Sub
@@ -487,6 +490,7 @@ Public Class ctlSelectImages
                 oArgs = New ImageDoubleClickArgs(oImage)
                 RaiseEvent ImageDoubleClicked(Me, oArgs)
                 oImage.Selected = False
+                _SelectedImages.Remove(oImage)
             End If
         Next
 
@@ -550,6 +554,10 @@ Public Class ctlSelectImages
         Dim oDelgate As New WorkCompleteDelegate(AddressOf WorkComplete)
         ' Invoke is synchronous, so the progress window is hidden before this handler returns.
         Me.Dispatcher.Invoke(oDelgate)
+        ' A load that failed part way shows why, with the images it did place.
+        If e.Error IsNot Nothing Then
+            RMessageBox.R.MessageBox.Show(e.Error.Message, "Can not load Images", RMessageBox.eMessageBoxButtonType.Ok, RMessageBox.eMessageBoxImage.Error, True)
+        End If
     End Sub
 
 

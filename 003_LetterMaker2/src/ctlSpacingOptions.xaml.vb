@@ -99,7 +99,12 @@ Public Class ctlSpacingOptions
 			End If
 			sldTracking.Value = CDbl(nudTracking.Value)
 		Else
-			CConfig.Config.Tracking = 0
+			' An empty box clears whichever value the option buttons point at.
+			If Me.optTrackAll.IsChecked = True Then
+				CConfig.Config.Tracking = 0
+			ElseIf _Entry.TextEntry.CurrentLine Is Nothing = False Then
+				_Entry.TextEntry.CurrentLine.Tracking = 0
+			End If
 			sldTracking.Value = 0
 		End If
 		_Entry.TextEntry.RenderImage(True, True)
@@ -176,7 +181,11 @@ Public Class ctlSpacingOptions
 			End If
 			sldLineSpacing.Value = CDbl(nudLineSpace.Value)
 		Else
-			CConfig.Config.LineSpacing = 0
+			If Me.optLineSpaceAll.IsChecked = True Then
+				CConfig.Config.LineSpacing = 0
+			ElseIf _Entry.TextEntry.CurrentLine Is Nothing = False Then
+				_Entry.TextEntry.CurrentLine.LineSpacingOffset = 0
+			End If
 			sldLineSpacing.Value = 0
 		End If
 		_Entry.TextEntry.RenderImage(True, True)

@@ -263,9 +263,10 @@ Public Class wpfMain
 
                 ' File.Create replaces an existing file of that name.
                 fs = File.Create(sfd.FileName)
-                png.Save(fs)
-                fs.Close()
-                fs.Dispose()
+                ' Using closes the file also when the write fails.
+                Using fs
+                    png.Save(fs)
+                End Using
 
             End If
 

@@ -123,8 +123,10 @@ Namespace ImageGrouping
                 Dim xml As New XmlSerializer(GetType(CImageGroup))
                 ' False overwrites any existing file of this name.
                 Dim sw As New StreamWriter(sFilename, False)
-                xml.Serialize(sw, Me)
-                sw.Close()
+                ' Using closes the file also when the write fails.
+                Using sw
+                    xml.Serialize(sw, Me)
+                End Using
                 ' These are only reached after a successful write. On failure they keep their old
                 ' values and a message is shown.
                 GroupStatus = eGroupStatus.Saved

@@ -119,8 +119,10 @@ Namespace ImageGrouping
                     If fiImage.Extension = ".slig" Then
                         xml = New XmlSerializer(GetType(CImageGroup))
                         sr = New IO.StreamReader(fiImage.FullName)
-                        ImageGroup = CType(xml.Deserialize(sr), CImageGroup)
-                        sr.Close()
+                        ' Using closes the file also when it does not deserialize.
+                        Using sr
+                            ImageGroup = CType(xml.Deserialize(sr), CImageGroup)
+                        End Using
                         ' When two files share a group name, the first one read wins and the rest
                         ' are ignored.
                         If Not _ImageGroupList.ContainsKey(ImageGroup.Name) Then

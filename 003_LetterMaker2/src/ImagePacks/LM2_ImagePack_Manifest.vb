@@ -316,14 +316,14 @@ Namespace ImagePacks
         End Function
 
         ''' <summary>
-        ''' Always returns the Tag passed in. When this pack lacks it, the tag is added to the
-        ''' global list under its lower-case name.
+        ''' Always returns the Tag passed in. When this pack lacks it and the global list does too,
+        ''' the tag is added to the global list under its lower-case name.
         ''' </summary>
         Friend Function AddTag(ByVal Tag As Tags.CTag) As Tags.CTag
             If _TagList.ContainsKey(Tag.TagName.ToLower) = True Then
                 Return Tag
             Else
-                Tags.CTags.TagList.Add(Tag.TagName.ToLower, Tag)
+                If Not Tags.CTags.TagList.ContainsKey(Tag.TagName.ToLower) Then Tags.CTags.TagList.Add(Tag.TagName.ToLower, Tag)
                 Return Tag
             End If
         End Function
@@ -347,6 +347,7 @@ Namespace ImagePacks
             Try
                 Dim OldFile As String = Nothing
                 Dim OldFileName As String = Nothing
+                Dim OriginalFile As FileInfo = _File
                 If Not _File Is Nothing Then
                     OldFile = _File.Name & "old"
                     OldFileName = _File.FullName & "old"
@@ -376,10 +377,11 @@ Namespace ImagePacks
                     End If
                     Return True
                 Catch ex As Exception
-                    My.Computer.FileSystem.DeleteFile(_File.FullName)
+                    If My.Computer.FileSystem.FileExists(_File.FullName) Then My.Computer.FileSystem.DeleteFile(_File.FullName)
                     If Not OldFile Is Nothing Then
-
-                        My.Computer.FileSystem.RenameFile(OldFileName, _File.Name)
+                        ' Back under the name it had, which a renamed pack no longer shares.
+                        My.Computer.FileSystem.RenameFile(OldFileName, OriginalFile.Name)
+                        _File = OriginalFile
                     End If
                     Return False
                 End Try

@@ -248,6 +248,8 @@ Friend Class CLetterImage
         _Config = Config.Clone
         CreateOutLinePen()
         _BackImage = Nothing
+        ' Random picks index the old group's pictures, which another group may not have.
+        If ImageGroup IsNot _ImageGroup Then _RandomList.Clear()
         _ImageGroup = ImageGroup
         ReRenderImage()
     End Sub
@@ -532,7 +534,7 @@ Friend Class CLetterImage
         IImageWidth = CInt((_dLetterWidth + dXPad))
         IImageHeight = CInt((_dLetterHeight + dYPad))
 
-        If _Config.OutlineSize > 0 AndAlso _bIsCursor = False Then
+        If _bIsCursor = False Then
             ' Transforms are pushed before the mask and image, so rotation and skew move the mask,
             ' back image and outline together, around the centre of the padded image.
             DoTransform(ActualDC, IImageWidth, IImageHeight)
@@ -598,8 +600,8 @@ Friend Class CLetterImage
         Return GetBackImageTiled(iWidth, iHeight)
     End Function
     Private Function GetSingleBackImage(ByVal iWidth As Integer, ByVal iHeight As Integer) As RenderTargetBitmap
-        ' When set, the user offset is applied through the crop origin, and GetDrawRectangle and
-        ' GetBackImageToUse do not shift by it.
+        ' When set, the user offset is applied through the crop origin, and GetBackImageToUse does
+        ' not shift by it.
         _bIsSingleBackImage = True
         Dim ImageToTile As BitmapImage = _ImageGroup.SLMImageList(0).Image
 
@@ -611,13 +613,15 @@ Friend Class CLetterImage
         Dim iX As Integer = _Config.XUserOffset
         Dim iY As Integer = _Config.YUserOffset
         ' A crop origin cannot be negative, so negative offsets start the crop at the picture's
-        ' edge.
+        ' edge, and the crop cannot pass the far edge, so large offsets stop there.
         If iX < 0 Then
             iX = 0
         End If
         If iY < 0 Then
             iY = 0
         End If
+        If iX > ImageToTile.PixelWidth - iWidth Then iX = ImageToTile.PixelWidth - iWidth
+        If iY > ImageToTile.PixelHeight - iHeight Then iY = ImageToTile.PixelHeight - iHeight
         Dim cb As CroppedBitmap = New CroppedBitmap(ImageToTile, New Int32Rect(iX, iY, iWidth, iHeight))
         Dim TileImage As RenderTargetBitmap = New RenderTargetBitmap(iWidth, iHeight, 96, 96, PixelFormats.Pbgra32)
         tileDC.DrawImage(cb, New Rect(0, 0, iWidth, iHeight))
@@ -662,19 +666,14 @@ Friend Class CLetterImage
         Return TileImage
     End Function
     Private Function GetDrawRectangle(ByVal Image As CSLMImage, ByVal iRow As Integer, ByVal iCol As Integer) As Rect
-        Dim dXBase As Double = 0
-        Dim dYBase As Double = 0
-        If Not _bIsSingleBackImage AndAlso _Config.UseSmoothLetters Then
-            dXBase = _Config.XUserOffset
-            dYBase = _Config.YUserOffset
-        End If
         Dim iX As Double
         ' Smaller pictures are centred in a MaxImageWidth by MaxImageHeight cell. Example: cell
         ' 40, picture 30 gives an offset of 5. The smooth path counts cells from 0; the classic
-        ' path counts them from 1.
-        Dim iXImageOffset As Double = Math.Truncate((_ImageGroup.MaxImageWidth - Image.Image.Width) / 2) + dXBase
+        ' path counts them from 1. A smooth letter's user offset is not added here: the shifted
+        ' copy that GetBackImageToUse makes of the tiled back image applies it once.
+        Dim iXImageOffset As Double = Math.Truncate((_ImageGroup.MaxImageWidth - Image.Image.Width) / 2)
         Dim iY As Double
-        Dim iYImageOffset As Double = Math.Truncate((_ImageGroup.MaxImageHeight - Image.Image.Height) / 2) + dYBase
+        Dim iYImageOffset As Double = Math.Truncate((_ImageGroup.MaxImageHeight - Image.Image.Height) / 2)
         If _Config.UseSmoothLetters Then
             iX = iCol * _ImageGroup.MaxImageWidth + iXImageOffset
             iY = iRow * _ImageGroup.MaxImageHeight + iYImageOffset

@@ -179,7 +179,10 @@ Friend Class CLetterSelection
 			SelectedImages.Clear()
 
 			If StartLine Is EndLine Then
-				SelectLineImages(StartLine, StartImage, EndImage)
+				' The other lines hold neither endpoint, so they get fully deselected.
+				For Each Line As CTextLine In _TextEntry.TextLines.Values
+					SelectLineImages(Line, StartImage, EndImage)
+				Next
 			Else
 				Dim bStarted As Boolean
                 

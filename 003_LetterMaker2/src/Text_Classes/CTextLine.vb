@@ -175,7 +175,8 @@ Friend Class CTextLine
             _dWidth = dTotalWidth
         Next
         'this is because we add the tracking after the last character, which is not correct and we must subtract it out
-        _dWidth -= (CConfig.Config.Tracking + Tracking)
+        ' A line with no rendered letter added none, and stays 0 wide.
+        If LetterImages.Values.Any(Function(l) l.RenderedImage IsNot Nothing) Then _dWidth -= (CConfig.Config.Tracking + Tracking)
     End Sub
 
     ''' <summary>

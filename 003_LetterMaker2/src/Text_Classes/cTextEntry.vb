@@ -450,19 +450,17 @@ Public Class CTextEntry
     End Sub
 
     ''' <summary>
-    ''' With no lines at all, nothing happens: the old image and overlay stay, and ImageRendered is
-    ''' not raised. If the first line is empty, the image is cleared but the event still fires.
+    ''' With no lines at all, as after deleting all the text, or an empty first line, the image and
+    ''' the selection overlay are cleared and the event still fires.
     ''' </summary>
     Friend Sub RenderImage(ByVal bRenderAll As Boolean, ByVal bRenderSelection As Boolean)
-        If _TextLines.Count > 0 Then
-            If _TextLines.Values(0).LetterImages.Count = 0 Then
-                _RenderedImage = Nothing
-            Else
-                _RenderedImage = RenderLines()
-            End If
-            RenderSelection()
-            RaiseEvent ImageRendered(Me, EventArgs.Empty)
+        If _TextLines.Count = 0 OrElse _TextLines.Values(0).LetterImages.Count = 0 Then
+            _RenderedImage = Nothing
+        Else
+            _RenderedImage = RenderLines()
         End If
+        RenderSelection()
+        RaiseEvent ImageRendered(Me, EventArgs.Empty)
     End Sub
 
     Friend Sub ReRandomize()

@@ -348,7 +348,7 @@ Namespace Text_Classes
       Dim iCurrentLine As Integer = Me.CurrentCursorPos
       'see if are using smooth letters 
       If CConfig.Config.UseSmoothLetters = True AndAlso
-      Me._TextEntry.TextLines.ContainsKey(iCurrentLine) Then
+      Me._TextEntry.TextLines.ContainsKey(iCurrentLine) AndAlso Me._Cursor.RenderedImage IsNot Nothing Then
         'get the vertical offset so that the cursor hits the baseline of this text line
         Dim ThisLine As CTextLine = Me._TextEntry.TextLines(iCurrentLine)
         ' Moves the cursor down so its bottom meets the line's baseline. For example, baseline 30
@@ -485,8 +485,8 @@ Namespace Text_Classes
         dEndHeight = Me._MouseDown.Y
       End If
 
-      ' The horizontal comparison runs after the vertical one, so it decides the final direction
-      ' flag.
+      ' The horizontal comparison runs after the vertical one, so it decides the direction flag
+      ' within one line. Across lines the vertical order decides, once the lines are known.
       If Me._MouseDown.X < Me._MouseCurent.X Then
         Me._TextEntry.Selection.SelectionRightToLeft = False
         dLeftPos = Me._MouseDown.X
@@ -523,6 +523,14 @@ Namespace Text_Classes
 
       'If we are cordinated from here on out then we know the lines match up in the text entry 
       If StartingLine IsNot Nothing AndAlso EndingLine IsNot Nothing Then
+
+        ' Across lines the upper point starts the selection and the lower one ends it, wherever
+        ' each lies across.
+        If StartingLine IsNot EndingLine Then
+          Me._TextEntry.Selection.SelectionRightToLeft = Me._MouseDown.Y >= Me._MouseCurent.Y
+          dLeftPos = If(Me._TextEntry.Selection.SelectionRightToLeft, Me._MouseCurent.X, Me._MouseDown.X)
+          dRightPos = If(Me._TextEntry.Selection.SelectionRightToLeft, Me._MouseDown.X, Me._MouseCurent.X)
+        End If
 
         'figure out where the cursor in at
         Dim Startingletter As CLetterImage = Nothing
