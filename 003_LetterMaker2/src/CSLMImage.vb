@@ -262,7 +262,7 @@ Public Class CSLMImage
 
     ''' <summary>
     ''' Returns the file name without its last extension, e.g. "star.png" gives "star" and
-    ''' "a.b.png" gives "a.b". With no dot the whole sFile argument is returned, path included.
+    ''' "a.b.png" gives "a.b". With no dot the file name is returned whole, without the path.
     ''' </summary>
     Friend Shared Function GetNameFromFile(ByVal sFile As String) As String
         '
@@ -276,7 +276,7 @@ Public Class CSLMImage
         If sArray.Length >= 2 Then
             Return sNewName.Substring(0, sNewName.LastIndexOf("."))
         Else
-            Return sFile
+            Return sNewName
         End If
     End Function
 
