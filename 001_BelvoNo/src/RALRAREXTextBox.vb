@@ -14,7 +14,7 @@ Public Class RALRAREXTextBox
     Private mbBeep As Boolean
     Private mcOldColor As Brush
     Private msNew As String
-    Private WithEvents Timer1 As DispatcherTimer
+    Private WithEvents tmrFlash As DispatcherTimer
     Private mbTimerOn As Boolean
     Private strOldText As String
     Private miOldSelection As Integer
@@ -50,9 +50,9 @@ Public Class RALRAREXTextBox
         mbBeep = True
         mbIgnoreChange = False
         mFilters = New Filters
-        Timer1 = New DispatcherTimer
-        ' The background stays in FlashColor for 200 ms before Timer1_Tick restores it.
-        Timer1.Interval = New TimeSpan(0, 0, 0, 0, 200)
+        tmrFlash = New DispatcherTimer
+        ' The background stays in FlashColor for 200 ms before tmrFlash_Tick restores it.
+        tmrFlash.Interval = New TimeSpan(0, 0, 0, 0, 200)
         ' Restore colour used until GotFocus records the box's actual background.
         mcOldColor = New SolidColorBrush(Colors.White)
     End Sub
@@ -329,7 +329,7 @@ Public Class RALRAREXTextBox
             ' Mid is 1-based, so intLoop runs from 1 to the length.
             For intLoop = 1 To iNewLength
                 binKeyPress = False
-                chKey = CStr(Mid(Me.Text, intLoop, 1))
+                chKey = Mid(Me.Text, intLoop, 1)
                 If mFilters.SpecialEntry = Filters.Specials.NoSpecial Then
                     If mFilters.AllowAll = False Then
                         If binKeyPress = False Then binKeyPress = HandleLettersOnly(chKey)
@@ -424,10 +424,10 @@ Public Class RALRAREXTextBox
         If mbBeep = True Then Beep()
         If mbFlash = True Then
             If Not mbTimerOn Then
-                ' Saved here so Timer1_Tick restores the colour shown before the flash.
+                ' Saved here so tmrFlash_Tick restores the colour shown before the flash.
                 mcOldColor = Me.Background.Clone
                 Me.Background = New SolidColorBrush(FlashColor)
-                Timer1.Start()
+                tmrFlash.Start()
                 mbTimerOn = True
             End If
         End If
@@ -436,16 +436,10 @@ Public Class RALRAREXTextBox
     ''' Converts keyChar in place and always returns True.
     ''' </summary>
     Private Function ForceCase(ByRef keyChar As Char, ByVal eCaseType As CaseType) As Boolean
-        Dim intLoop As Integer
-        Dim iSelStart As Integer
-        Dim strOldText As String = ""
-        Dim strNewText As String = ""
-        iSelStart = SelectionStart()
-        intLoop = 0
         If eCaseType = CaseType.Upper Then
-            keyChar = CStr(UCase(keyChar.ToString))
+            keyChar = UCase(keyChar)
         Else
-            keyChar = CStr(LCase(keyChar.ToString))
+            keyChar = LCase(keyChar)
         End If
         Return True
     End Function
@@ -459,7 +453,7 @@ Public Class RALRAREXTextBox
         iCount = mFilters.ProhibitedChars.Length
         If iCount <= 0 Then Exit Function
         For intLoop = 1 To iCount
-            If CStr(CChar(Mid(mFilters.ProhibitedChars, intLoop, 1))) = KeyChar Then
+            If Mid(mFilters.ProhibitedChars, intLoop, 1) = KeyChar Then
                 Return True
             End If
         Next
@@ -470,7 +464,6 @@ Public Class RALRAREXTextBox
     ''' at position 1, and a space or backspace (8) passes anywhere.
     ''' </summary>
     Private Function CheckforOpen(ByVal iKey As Integer, ByVal iCurrentPos As Integer, ByVal binKeyPress As Boolean) As Boolean
-        Dim bRetVal As Boolean = False
         Select Case iKey
             Case 48 To 57
                 If Left(Me.Text, 1) <> "O" Then
@@ -554,12 +547,12 @@ Public Class RALRAREXTextBox
     ''' Returns True to reject. Digits pass, and a minus passes only as the first character and
     ''' only when AllowMinus is on.
     ''' </summary>
-    Private Function ProcessWholeNum(ByVal KeyChar As String, ByVal intMinusPos As Integer) As Boolean
+    Private Function ProcessWholeNum(ByVal KeyChar As String, ByVal intPosition As Integer) As Boolean
         Select Case AscW(KeyChar)
             Case 48 To 57
             Case 45
                 ' minus 
-                If intMinusPos = 1 And Me.AllowMinus = True Then
+                If intPosition = 1 And Me.AllowMinus = True Then
                     Return False
                 Else
                     Return True
@@ -798,7 +791,7 @@ Public Class RALRAREXTextBox
 #End Region
 
 #Region "EventProcs"
-    Private Sub FilterTextBox_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.TextChanged
+    Private Sub RALRAREXTextBox_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.TextChanged
 
         HandleTextChanged()
     End Sub
@@ -904,16 +897,16 @@ Public Class RALRAREXTextBox
         End Select
         Return ChrW(0)
     End Function
-    Private Sub FilterTextBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
+    Private Sub RALRAREXTextBox_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
         ' Records the current background so later flashes and text passes restore this colour
         ' instead of white.
         mcOldColor = Me.Background
     End Sub
 
-    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
+    Private Sub tmrFlash_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrFlash.Tick
         Try
             ' Stopping first makes each flash a single pulse.
-            Timer1.Stop()
+            tmrFlash.Stop()
             Me.SetValue(TextBox.BackgroundProperty, mcOldColor)
             mbTimerOn = False
         Catch ex As Exception
