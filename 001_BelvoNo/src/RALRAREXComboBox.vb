@@ -19,14 +19,12 @@ Public Class RALRAREXComboBox
         MyBase.OnPreviewTextInput(e)
 
         Dim displayText As String
-        Dim noMatch As Boolean
-        Dim removeBefore As Integer
+        Dim matchFound As Boolean
 
         If mbLimitToList Then
             ' Exact type test; TextBox subclasses are not filtered.
             If e.OriginalSource.GetType() Is GetType(TextBox) Then
                 Dim tb As TextBox = CType(e.OriginalSource, TextBox)
-                removeBefore = 0
                 Dim removeAfter As Integer
 
                 ' With Text "abcd", SelectionStart 1, SelectionLength 2: removeAfter is 1,
@@ -37,17 +35,17 @@ Public Class RALRAREXComboBox
                               e.Text &
                               Microsoft.VisualBasic.Right(Text, removeAfter)
 
-                noMatch = False
+                matchFound = False
                 For Each item As Object In Items
                     Dim sItem As String = item.ToString()
-                    ' Substring match, not prefix; True here means found.
+                    ' Substring match, not prefix.
                     If sItem.ToUpper().Contains(displayText.ToUpper()) Then
-                        noMatch = True
+                        matchFound = True
                         Exit For
                     End If
                 Next
 
-                If Not noMatch Then
+                If Not matchFound Then
                     e.Handled = True
                 End If
             End If

@@ -10,7 +10,6 @@ Public Class RTFView
     Public Shared ReadOnly IsReadOnlyProperty As DependencyProperty
 
     Shared Sub New()
-        Dim oTxtEntry As New TextBox
         Dim rtfChangedMetaData As New FrameworkPropertyMetadata(AddressOf RTFChanged)
         RTFProperty = DependencyProperty.Register("RTF", GetType(String), GetType(RTFView), rtfChangedMetaData)
 
@@ -28,9 +27,9 @@ Public Class RTFView
     ''' Runs on every change of RTF and replaces the displayed document with the new value.
     ''' </summary>
     Public Shared Sub RTFChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim LMC As RTFView = DirectCast(d, RTFView)
+        Dim rtfcontrol As RTFView = DirectCast(d, RTFView)
 
-        LMC.SetRTF()
+        rtfcontrol.SetRTF()
 
     End Sub
     Private Sub SetRTF()
@@ -38,17 +37,16 @@ Public Class RTFView
         ' A null or empty RTF leaves the current document as it is rather than clearing it.
         If Me.rtfEntry Is Nothing OrElse sRtf Is Nothing OrElse sRtf = String.Empty Then
         Else
-            Dim StrWeam As New MemoryStream()
-            Dim sw As New StreamWriter(StrWeam)
+            Dim ms As New MemoryStream()
+            Dim sw As New StreamWriter(ms)
             sw.Write(sRtf)
             sw.Flush()
             ' The writer is flushed and the stream rewound so that Load reads every written byte
             ' from the start.
-            StrWeam.Seek(0, SeekOrigin.Begin)
+            ms.Seek(0, SeekOrigin.Begin)
             ' The range spans the whole document, so Load replaces all existing content.
             Dim textRange As New TextRange(rtfEntry.Document.ContentStart, rtfEntry.Document.ContentEnd)
-            Dim sDataFormat As String = DataFormats.Rtf
-            textRange.Load(StrWeam, sDataFormat)
+            textRange.Load(ms, DataFormats.Rtf)
         End If
 
     End Sub

@@ -31,7 +31,6 @@ Public Class RichTextEditor
     ''' instance that owns the value.
     ''' </summary>
     Shared Sub New()
-        Dim oTxtEntry As New TextBox
         Dim rtfChangedMetaData As New FrameworkPropertyMetadata(AddressOf RTFChanged)
         RTFProperty = DependencyProperty.Register("RTF", GetType(String), GetType(RichTextEditor), rtfChangedMetaData)
 
@@ -150,7 +149,7 @@ Public Class RichTextEditor
     ''' </summary>
     Public Function GetRTF() As String
 
-        Dim sb As String = Nothing
+        Dim sRTF As String = Nothing
         Dim textRange As New TextRange(rtfEntry.Document.ContentStart, rtfEntry.Document.ContentEnd)
 
         Dim stream As New MemoryStream()
@@ -160,7 +159,7 @@ Public Class RichTextEditor
         stream.Position = 0
 
         Dim reader As New StreamReader(stream)
-        sb = reader.ReadToEnd()
+        sRTF = reader.ReadToEnd()
 
         reader.Close()
         stream.Close()
@@ -168,7 +167,7 @@ Public Class RichTextEditor
         reader.Dispose()
         stream.Dispose()
 
-        Return sb
+        Return sRTF
 
     End Function
     ''' <summary>
@@ -242,14 +241,13 @@ Public Class RichTextEditor
         ' A null or empty RTF leaves the document unchanged. The rtfEntry check covers callbacks
         ' that arrive before InitializeComponent has run.
         If Not String.IsNullOrEmpty(sRtf) AndAlso Me.rtfEntry IsNot Nothing Then
-            Dim StrWeam As New MemoryStream()
-            Dim sw As New StreamWriter(StrWeam)
+            Dim ms As New MemoryStream()
+            Dim sw As New StreamWriter(ms)
             sw.Write(sRtf)
             sw.Flush()
-            StrWeam.Seek(0, SeekOrigin.Begin)
+            ms.Seek(0, SeekOrigin.Begin)
             Dim textRange As New TextRange(rtfEntry.Document.ContentStart, rtfEntry.Document.ContentEnd)
-            Dim sDataFormat As String = DataFormats.Rtf
-            textRange.Load(StrWeam, sDataFormat)
+            textRange.Load(ms, DataFormats.Rtf)
         End If
     End Sub
     Private Sub SetToolBarVisibility(bKeyBoardFocused As Boolean)
@@ -315,17 +313,17 @@ Public Class RichTextEditor
             Dim oRange As New TextRange(rtfEntry.Selection.Start, rtfEntry.Selection.Start)
             MessageBox.Show(oRange.GetPropertyValue(TextElement.FontWeightProperty).ToString)
         Else
-            Dim bBolden As FontWeight = DirectCast(oval, FontWeight)
+            Dim fwWeight As FontWeight = DirectCast(oval, FontWeight)
 
             ' Any weight other than Bold, such as SemiBold, becomes Bold.
-            If bBolden = FontWeights.Bold Then
-                bBolden = FontWeights.Normal
+            If fwWeight = FontWeights.Bold Then
+                fwWeight = FontWeights.Normal
             Else
-                bBolden = FontWeights.Bold
+                fwWeight = FontWeights.Bold
             End If
 
 
-            rtfEntry.Selection.ApplyPropertyValue(TextElement.FontWeightProperty, bBolden)
+            rtfEntry.Selection.ApplyPropertyValue(TextElement.FontWeightProperty, fwWeight)
 
         End If
 
