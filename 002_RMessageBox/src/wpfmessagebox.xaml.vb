@@ -64,12 +64,12 @@ Partial Public Class wpfMessageBox
         Dim sLongestString As String = String.Empty
 
         ' Get longest paragraph
-        For Each sString As String In sMessage.Split(vbNewLine)
+        For Each sLine As String In sMessage.Split(vbNewLine)
             ' The strict comparison keeps the first of equally long lines. An empty message leaves
             ' the width unchanged.
-            If sString.Length > iLen Then
-                sLongestString = sString
-                iLen = sString.Length
+            If sLine.Length > iLen Then
+                sLongestString = sLine
+                iLen = sLine.Length
             End If
         Next
 
@@ -93,7 +93,7 @@ Partial Public Class wpfMessageBox
     End Sub
     Private Sub SetImage(ByVal eImage As eMessageBoxImage)
 
-        Dim bImage As System.Drawing.Image = Nothing
+        Dim bImage As System.Drawing.Bitmap = Nothing
 
         Select Case eImage
             Case eMessageBoxImage.Asterick
@@ -123,7 +123,7 @@ Partial Public Class wpfMessageBox
         If bImage Is Nothing Then
             imgImage.Source = Nothing
         Else
-            imgImage.Source = RALRAREXCommon.Image.GetBitmapSource(CType(bImage, System.Drawing.Bitmap))
+            imgImage.Source = RALRAREXCommon.Image.GetBitmapSource(bImage)
         End If
 
     End Sub
@@ -165,25 +165,25 @@ Partial Public Class wpfMessageBox
     Private Sub CreateOKButton()
         mOKButton = New BelvoNo.ImageButton
         mOKButton.Text = "OK"
-        mOKButton.Image = CType(My.Resources.GreenCheck16, System.Drawing.Image)
+        mOKButton.Image = My.Resources.GreenCheck16
         spButtons.Children.Add(mOKButton)
     End Sub
     Private Sub CreateCancelButton()
         mCancelButton = New BelvoNo.ImageButton
         mCancelButton.Text = "Cancel"
-        mCancelButton.Image = CType(My.Resources.Exit16, System.Drawing.Image)
+        mCancelButton.Image = My.Resources.Exit16
         spButtons.Children.Add(mCancelButton)
     End Sub
     Private Sub CreateYesButton()
         mYesButton = New BelvoNo.ImageButton
         mYesButton.Text = "Yes"
-        mYesButton.Image = CType(My.Resources.GreenCheck16, System.Drawing.Image)
+        mYesButton.Image = My.Resources.GreenCheck16
         spButtons.Children.Add(mYesButton)
     End Sub
     Private Sub CreateNoButton()
         mNoButton = New BelvoNo.ImageButton
         mNoButton.Text = "No"
-        mNoButton.Image = CType(My.Resources.Remove16, System.Drawing.Image)
+        mNoButton.Image = My.Resources.Remove16
         spButtons.Children.Add(mNoButton)
     End Sub
 
