@@ -344,12 +344,12 @@ Public Class CSLMImage
         ' ====================================================================
 
         Dim stream As IO.MemoryStream = New IO.MemoryStream(bytes)
-        Dim image_Renamed As BitmapImage = New BitmapImage
-        image_Renamed.BeginInit()
-        image_Renamed.StreamSource = stream
-        image_Renamed.EndInit()
+        Dim bmImage As BitmapImage = New BitmapImage
+        bmImage.BeginInit()
+        bmImage.StreamSource = stream
+        bmImage.EndInit()
 
-        Return image_Renamed
+        Return bmImage
     End Function
 
     Private Sub SetImageByFV(ByVal sIMageFV As String)

@@ -9,7 +9,7 @@ Public Class Helper
         Do
             item = VisualTreeHelper.GetParent(item)
 
-        Loop While item.[GetType]() IsNot GetType(T)
+        Loop While item.GetType() IsNot GetType(T)
 
 
         Return DirectCast(item, T)

@@ -13,13 +13,12 @@ Public Class ImageConverter
     ' Nothing in gives Nothing out.
     If value Is Nothing Then Return Nothing
 
-    Dim bytes As Byte() = CType(value, Byte())
     Dim bmImage As BitmapImage = New BitmapImage()
 
     bmImage.BeginInit()
     ' The stream is not disposed here, because with the default cache option the image may still
     ' read from it after EndInit.
-    Dim ms As Stream = New MemoryStream(bytes)
+    Dim ms As Stream = New MemoryStream(value)
     bmImage.StreamSource = ms
     bmImage.EndInit()
 

@@ -62,8 +62,8 @@ Partial Public Class ctlImage : Inherits UserControl : Implements IDisposable
             Return _SLMImage
         End Get
 
-        Set(SMLImage_ As CSLMImage)
-            _SLMImage = SMLImage_
+        Set(value As CSLMImage)
+            _SLMImage = value
             SetBySLMImage()
         End Set
     End Property

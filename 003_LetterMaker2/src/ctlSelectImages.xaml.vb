@@ -250,12 +250,12 @@ Public Class ctlSelectImages
     ''' <summary>
     ''' Runs on the UI thread through the Dispatcher, once for each progress report from the worker.
     ''' </summary>
-    Private Sub AddImageToPackFromFile(ByVal [ImageLoadObject] As CImageLoadObject, ByVal iProgress As Integer)
+    Private Sub AddImageToPackFromFile(ByVal ImageLoadObject As CImageLoadObject, ByVal iProgress As Integer)
         Dim SLMImage As CSLMImage
         _bAddingImage = True
         SyncLock _ProgressForm
             If _ProgressForm IsNot Nothing Then
-                _ProgressForm.UpdateProgress([ImageLoadObject].FileName, iProgress)
+                _ProgressForm.UpdateProgress(ImageLoadObject.FileName, iProgress)
             End If
         End SyncLock
         SLMImage = New CSLMImage(ImageLoadObject)

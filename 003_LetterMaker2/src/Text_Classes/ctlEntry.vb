@@ -290,11 +290,11 @@ Namespace Text_Classes
       Me._bCursorShown = Not Me._bCursorShown
       If Me._bCursorShown = True Then
 
-        ' 0 converts to False and 1 to True. This is False when there is no cursor or when the
-        ' font size for the active letter mode differs from the config.
-        Dim bSameConfig As Boolean = If((Me._Cursor Is Nothing OrElse
-                                         (((Not CConfig.Config.UseSmoothLetters AndAlso Me._Cursor.Config.ClassicImageFontSize <> CConfig.Config.ClassicImageFontSize) _
-                                           OrElse (CConfig.Config.UseSmoothLetters AndAlso Me._Cursor.Config.SmoothImageFontSize <> CConfig.Config.SmoothImageFontSize)))), 0, 1)
+        ' False when there is no cursor or when the font size for the active letter mode differs
+        ' from the config.
+        Dim bSameConfig As Boolean = Not (Me._Cursor Is Nothing OrElse
+                                          (Not CConfig.Config.UseSmoothLetters AndAlso Me._Cursor.Config.ClassicImageFontSize <> CConfig.Config.ClassicImageFontSize) _
+                                          OrElse (CConfig.Config.UseSmoothLetters AndAlso Me._Cursor.Config.SmoothImageFontSize <> CConfig.Config.SmoothImageFontSize))
 
         ' The cursor is reused only if the group, the smooth mode, outline on or off, the back
         ' color and the font size still match the config. Any change rebuilds it.
