@@ -72,7 +72,7 @@ Class Application
                 Current.Shutdown()
                 Exit Sub
             End If
-            bFoldersExist = CImageGroups.CheckCreateImagePackFolder
+            bFoldersExist = CImageGroups.CheckCreateImageGroupsFolder
             If bFoldersExist = False Then
                 Current.Shutdown()
                 Exit Sub

@@ -47,19 +47,18 @@ Public Class CConfig
         reader.Close()
         _SavedConfig = _Config.Clone
     End Sub
-    Friend Shared Function CheckCreateImagePackFolder() As Boolean
+    Friend Shared Function CheckCreateSettingsFolder() As Boolean
         Dim bExists As Boolean = False
 
-        Dim AssemblyPath As String = My.Application.Info.DirectoryPath
-        Dim ImagePackFolderPath As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\Super Letter Maker2\Settings"
+        Dim SettingsFolderPath As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\Super Letter Maker2\Settings"
         Try
-            If My.Computer.FileSystem.DirectoryExists(ImagePackFolderPath) Then
-                _SettingsFolder = New IO.DirectoryInfo(ImagePackFolderPath)
+            If My.Computer.FileSystem.DirectoryExists(SettingsFolderPath) Then
+                _SettingsFolder = New IO.DirectoryInfo(SettingsFolderPath)
                 bExists = True
             Else
                 Try
-                    My.Computer.FileSystem.CreateDirectory(ImagePackFolderPath)
-                    _SettingsFolder = New IO.DirectoryInfo(ImagePackFolderPath)
+                    My.Computer.FileSystem.CreateDirectory(SettingsFolderPath)
+                    _SettingsFolder = New IO.DirectoryInfo(SettingsFolderPath)
                     bExists = True
                 Catch ex As Exception
                     R.MessageBox.Show("Can not create Settings Folder", "Unable to Create Folder", Nothing, eMessageBoxImage.error, True)

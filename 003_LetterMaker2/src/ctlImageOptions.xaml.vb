@@ -108,7 +108,7 @@ Public Class ctlImageOptions : Implements IOutputOptionGroup
 
         ' Folder creation is skipped in the designer.
         If ComponentModel.DesignerProperties.GetIsInDesignMode(Me) = False Then
-            CConfig.CheckCreateImagePackFolder()
+            CConfig.CheckCreateSettingsFolder()
         End If
 
         CConfig.Config.SetOpacityByText(value)

@@ -7,7 +7,7 @@ Imports System.Xml.Serialization
 Namespace ImageGrouping
     ''' <summary>
     ''' Holds every image group keyed by name, plus the group being edited. The folder is shared by
-    ''' all instances. CheckCreateImagePackFolder must set it before LoadGroups or SaveCurrentGroup
+    ''' all instances. CheckCreateImageGroupsFolder must set it before LoadGroups or SaveCurrentGroup
     ''' are called.
     ''' </summary>
     Public Class CImageGroups
@@ -75,7 +75,7 @@ Namespace ImageGrouping
         ''' On failure it shows a message and returns False. Closing the program is left to the
         ''' caller.
         ''' </summary>
-        Friend Shared Function CheckCreateImagePackFolder() As Boolean
+        Friend Shared Function CheckCreateImageGroupsFolder() As Boolean
             Dim bOK As Boolean = False
             Dim sWholeAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             Dim sDataLocation As String = sWholeAppData & "\Super Letter Maker2\Image Groups"
