@@ -95,11 +95,11 @@ Public Class ctlFillOptions
     ''' </summary>
     Private Sub CheckForSingleLargeImage()
         ' changes increment buttons based on if the only image in the group is really big
-        Dim _selectedImages As CImageGroup = _ImageGroups.CurrentImageGroup
-        If _selectedImages.SLMImageList.Count = 1 Then
+        Dim CurrentGroup As CImageGroup = _ImageGroups.CurrentImageGroup
+        If CurrentGroup.SLMImageList.Count = 1 Then
             ' if its only 1 image, dissallow x scroll
             Dim SLMImage As CSLMImage
-            SLMImage = _selectedImages.SLMImageList(0)
+            SLMImage = CurrentGroup.SLMImageList(0)
             If SLMImage.Image.PixelWidth > 512 AndAlso SLMImage.Image.PixelHeight > 512 Then
                 SetXOffsetsMinAndMax(0, SLMImage.Image.PixelWidth)
                 SetYOffsetsMinAndMax(0, SLMImage.Image.PixelHeight)
@@ -248,14 +248,14 @@ Public Class ctlFillOptions
 
     Private Sub AddImageToGroupWrapPanel(SLMImage As CSLMImage, bForAdd As Boolean)
 
-        Dim ImageFormat As Image = New Image
+        Dim DotImage As Image = New Image
         SLMImage.InUse = True
-        ImageFormat.Source = SLMImage.Image
-        ImageFormat.Width = SLMImage.Image.Width
-        ImageFormat.Height = SLMImage.Image.Height
-        ImageFormat.Margin = New Thickness(2)
-        ImageFormat.Tag = SLMImage
-        wpDotsToUse.Children.Add(ImageFormat)
+        DotImage.Source = SLMImage.Image
+        DotImage.Width = SLMImage.Image.Width
+        DotImage.Height = SLMImage.Image.Height
+        DotImage.Margin = New Thickness(2)
+        DotImage.Tag = SLMImage
+        wpDotsToUse.Children.Add(DotImage)
         ' Only user adds pass True. Loading an existing group passes False, so its images are not
         ' added to it again and no render runs.
         If bForAdd Then

@@ -525,10 +525,10 @@ Partial Public Class ctlManageImagePacks
                 ' unsaved-changes prompt.
                 _CurrentImagePack.IsDirty = False
                 If bShowSaveSuccess Then
-                    Rmessagebox.R.MessageBox.Show("Image Pack " & _CurrentImagePack.Name & " Saved Successfully", "Image Pack Saved", eMessageBoxButtonType.OK, eMessageBoxImage.Information, True)
+                    RMessageBox.R.MessageBox.Show("Image Pack " & _CurrentImagePack.Name & " Saved Successfully", "Image Pack Saved", eMessageBoxButtonType.OK, eMessageBoxImage.Information, True)
                 End If
             Else
-                Rmessagebox.R.MessageBox.Show("Image Pack " & _CurrentImagePack.Name & " Failed to Saved", "Saved Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Error, True)
+                RMessageBox.R.MessageBox.Show("Image Pack " & _CurrentImagePack.Name & " Failed to Saved", "Saved Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Error, True)
             End If
         End If
         Return bSuccess

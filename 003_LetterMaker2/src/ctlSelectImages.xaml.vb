@@ -95,9 +95,6 @@ Public Class ctlSelectImages
         CreateTagList(_RootItem)
     End Sub
 
-    Private Sub HahaTop()
-
-    End Sub
     Private Sub CreateTagList(ByVal SelectedCrumItem As CTagCrunItem)
         SelectedCrumItem.Items.Clear()
         SelectedCrumItem.ChildTagList.Clear()

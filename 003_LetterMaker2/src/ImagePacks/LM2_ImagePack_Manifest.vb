@@ -237,9 +237,9 @@ Namespace ImagePacks
         ''' returned when no name matches.
         ''' </summary>
         Friend Function GetImageManifest(ByVal sImageName As String) As CImageManifest
-            For Each ImageManfessest As CImageManifest In _Manifest.ImageList
-                If ImageManfessest.Name = sImageName Then
-                    Return ImageManfessest
+            For Each ImageManifest As CImageManifest In _Manifest.ImageList
+                If ImageManifest.Name = sImageName Then
+                    Return ImageManifest
                 End If
             Next
             Return Nothing
@@ -750,8 +750,8 @@ Namespace ImagePacks
         ''' </summary>
         Friend Sub LoadExistingImagePackList()
 
-            Dim FineList As ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(_ImagePackFolder.FullName)
-            For Each sFile As String In FineList
+            Dim FileList As ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(_ImagePackFolder.FullName)
+            For Each sFile As String In FileList
                 Try
                     Dim File As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(sFile)
                     If Not File Is Nothing AndAlso File.Extension = ".slmip" Then

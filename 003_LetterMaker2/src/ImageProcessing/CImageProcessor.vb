@@ -18,22 +18,22 @@ Public Class CImageProcessor
         ' with no visible pixel comes back at full size.
         Dim rcBounds As Int32Rect = GetPixelsBounds(source)
         Dim ImageCropped As New CroppedBitmap(source, rcBounds)
-        Dim RztBitmap As New RenderTargetBitmap(ImageCropped.PixelWidth, ImageCropped.PixelHeight, ImageCropped.DpiX, ImageCropped.DpiY, ImageCropped.Format)
+        Dim TrimmedBitmap As New RenderTargetBitmap(ImageCropped.PixelWidth, ImageCropped.PixelHeight, ImageCropped.DpiX, ImageCropped.DpiY, ImageCropped.Format)
         Dim dvVisual1 As New DrawingVisual()
 
-        Dim drHit As DrawingContext = dvVisual1.RenderOpen()
+        Dim dcVisual As DrawingContext = dvVisual1.RenderOpen()
         Dim rcSource As New Rect(0.0#, 0.0#, ImageCropped.PixelWidth, ImageCropped.PixelHeight)
         ' The background is painted first so transparent and partly transparent pixels blend over
         ' it. With no colour given they stay transparent.
         If backcolor.HasValue Then
-            drHit.DrawRectangle(New SolidColorBrush(backcolor.Value), Nothing, rcSource)
+            dcVisual.DrawRectangle(New SolidColorBrush(backcolor.Value), Nothing, rcSource)
         End If
-        drHit.DrawImage(ImageCropped, rcSource)
+        dcVisual.DrawImage(ImageCropped, rcSource)
         ' The drawing is committed only when the context is closed, so Close must come before
         ' Render.
-        drHit.Close()
-        RztBitmap.Render(dvVisual1)
-        Return RztBitmap
+        dcVisual.Close()
+        TrimmedBitmap.Render(dvVisual1)
+        Return TrimmedBitmap
     End Function
 
     ''' <summary>

@@ -303,17 +303,17 @@ Friend Class CLetterImage
     Friend Sub DoTransform(ByVal Context As DrawingContext, ByVal dWidth As Double, ByVal dHeight As Double)
         ' The centre is rounded to whole pixels. Example: a width of 121 gives CInt(60.5) = 60,
         ' since CInt rounds halves to even.
-        Dim iWidth As Double = CInt(dWidth / 2)
-        Dim iHeight As Double = CInt(dHeight / 2)
+        Dim dCenterX As Double = CInt(dWidth / 2)
+        Dim dCenterY As Double = CInt(dHeight / 2)
         ' Pushed transforms are never popped here; they apply to everything drawn on the context
         ' until it is closed. Rotation is pushed first, so it is the outer one: content is skewed,
         ' then rotated.
         If _Config.Rotation <> 0 Then
-            Dim RotTran As RotateTransform = New RotateTransform(_Config.Rotation, iWidth, iHeight)
+            Dim RotTran As RotateTransform = New RotateTransform(_Config.Rotation, dCenterX, dCenterY)
             Context.PushTransform(RotTran)
         End If
         If _Config.SkewYAngle <> 0 OrElse _Config.SkewXAngle <> 0 Then
-            Dim SkewTran As SkewTransform = New SkewTransform(_Config.SkewXAngle, _Config.SkewYAngle, iWidth, iHeight)
+            Dim SkewTran As SkewTransform = New SkewTransform(_Config.SkewXAngle, _Config.SkewYAngle, dCenterX, dCenterY)
             Context.PushTransform(SkewTran)
         End If
     End Sub
@@ -541,29 +541,29 @@ Friend Class CLetterImage
             Dim OutlineImage As DrawingVisual = New DrawingVisual
             Dim OutlineDC As DrawingContext = OutlineImage.RenderOpen
             Dim TextImage As RenderTargetBitmap = New RenderTargetBitmap((IImageWidth), (IImageHeight), BackImageToUse.DpiX, BackImageToUse.DpiY, BackImageToUse.Format)
-            Dim ft As Media.Geometry = _FormattedText.BuildGeometry(DrawPoint)
+            Dim TextGeometry As Media.Geometry = _FormattedText.BuildGeometry(DrawPoint)
             ' The glyph is filled with the pen's brush and also stroked. The mask is therefore
             ' opaque over the glyph plus half the pen width outside its edge.
-            OutlineDC.DrawGeometry(_OutlinePen.Brush, _OutlinePen, ft)
+            OutlineDC.DrawGeometry(_OutlinePen.Brush, _OutlinePen, TextGeometry)
             OutlineDC.Close()
             TextImage.Render(OutlineImage)
 
-            Dim vb As ImageBrush = New ImageBrush(TextImage)
-            vb.Stretch = Stretch.None
-            vb.Viewbox = New Rect(0, 0, IImageWidth, IImageHeight)
-            vb.AlignmentX = Media.AlignmentX.Left
-            vb.AlignmentY = Media.AlignmentY.Top
+            Dim MaskBrush As ImageBrush = New ImageBrush(TextImage)
+            MaskBrush.Stretch = Stretch.None
+            MaskBrush.Viewbox = New Rect(0, 0, IImageWidth, IImageHeight)
+            MaskBrush.AlignmentX = Media.AlignmentX.Left
+            MaskBrush.AlignmentY = Media.AlignmentY.Top
             ' Only parts of the back image under opaque pixels of the glyph bitmap show through.
-            ActualDC.PushOpacityMask(vb)
+            ActualDC.PushOpacityMask(MaskBrush)
             Dim BackDrawRect As Rect = New Rect(0, 0, BackImageToUse.PixelWidth, BackImageToUse.PixelHeight)
 
             ActualDC.DrawImage(BackImageToUse, BackDrawRect)
-            ft = _FormattedText.BuildGeometry(DrawPoint)
+            TextGeometry = _FormattedText.BuildGeometry(DrawPoint)
 
             ' This is still inside the pushed opacity mask, so the stroke is clipped to the mask
             ' area.
             If _Config.UseLetterOutline Then
-                ActualDC.DrawGeometry(Nothing, _OutlinePen, ft)
+                ActualDC.DrawGeometry(Nothing, _OutlinePen, TextGeometry)
             End If
         End If
         ActualDC.Close()

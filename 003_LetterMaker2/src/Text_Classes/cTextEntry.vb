@@ -652,11 +652,11 @@ Public Class CTextEntry
             If dWidth > 0 AndAlso dHeight > 0 Then
                 Dim DV As System.Windows.Media.DrawingVisual
                 DV = New Windows.Media.DrawingVisual
-                Dim rc As Windows.Media.DrawingContext = DV.RenderOpen
+                Dim dc As Windows.Media.DrawingContext = DV.RenderOpen
 
-                Dim rc2 As Windows.Rect = New Windows.Rect(dMinX, dMinY, dWidth, dHeight)
-                rc.DrawRectangle(SelBrush, Nothing, rc2)
-                rc.Close()
+                Dim rcSelection As Windows.Rect = New Windows.Rect(dMinX, dMinY, dWidth, dHeight)
+                dc.DrawRectangle(SelBrush, Nothing, rcSelection)
+                dc.Close()
 
                 Dim RT As Windows.Media.Imaging.RenderTargetBitmap = _RenderedImage
 

@@ -103,9 +103,9 @@ Namespace Text_Classes
 #Region "Public Properites"
 
     ''' <summary>
-    ''' Despite the name, this returns the line index of the cursor, not a character index.
+    ''' The line index of the cursor, not a character index.
     ''' </summary>
-    Friend ReadOnly Property CurrentCursorPos As Integer
+    Friend ReadOnly Property CursorLineIndex As Integer
       Get
         'This gets the current line that we are on
         Dim iSel As Integer = GetCursorTextIndex()
@@ -117,11 +117,10 @@ Namespace Text_Classes
 
     Friend ReadOnly Property CurrentLine As CTextLine
       Get
-        Dim iSel As Integer = Me.CurrentCursorPos
+        Dim iLine As Integer = Me.CursorLineIndex
         ' Returns Nothing when the cursor's line has no entry in TextLines.
-        If Me._TextEntry.TextLines.ContainsKey(iSel) Then
-          Dim TextLine As CTextLine = Me._TextEntry.TextLines(iSel)
-          Return TextLine
+        If Me._TextEntry.TextLines.ContainsKey(iLine) Then
+          Return Me._TextEntry.TextLines(iLine)
         End If
         Return Nothing
       End Get
@@ -235,8 +234,8 @@ Namespace Text_Classes
       Me._CopyMenuItem = New MenuItem
       Me._PasteMenuItem = New MenuItem
 
-      Dim TextEntryTextBlock As New TextBlock With {.Text = "Cut"}
-      Me._CutMenuItem.Header = TextEntryTextBlock
+      Dim CutTextBlock As New TextBlock With {.Text = "Cut"}
+      Me._CutMenuItem.Header = CutTextBlock
       Dim CutBinding As New CommandBinding(CutRoutedCommand, AddressOf ExecutedCutCommand, _
                                            AddressOf CanExecuteCutCommand)
       Me._CutMenuItem.Command = CutRoutedCommand
@@ -345,7 +344,7 @@ Namespace Text_Classes
       'This function returns the rectangle of where the cursor should go
       Dim dOffset As Double = 0
 
-      Dim iCurrentLine As Integer = Me.CurrentCursorPos
+      Dim iCurrentLine As Integer = Me.CursorLineIndex
       'see if are using smooth letters 
       If CConfig.Config.UseSmoothLetters = True AndAlso
       Me._TextEntry.TextLines.ContainsKey(iCurrentLine) AndAlso Me._Cursor.RenderedImage IsNot Nothing Then
@@ -767,11 +766,11 @@ Namespace Text_Classes
 
       ' Inverts each channel of the image back color. For example, (30, 200, 100) becomes (225,
       ' 55, 155).
-      Dim iNewColor As Color = Color.FromRgb(CByte(255 - clr.R),
+      Dim clrInverse As Color = Color.FromRgb(CByte(255 - clr.R),
                                              CByte(255 - clr.G),
                                              CByte(255 - clr.B))
 
-      Me.Background = New SolidColorBrush(iNewColor)
+      Me.Background = New SolidColorBrush(clrInverse)
 
     End Sub
 
@@ -868,8 +867,8 @@ Namespace Text_Classes
       ' only when the line index differs from the last one recorded.
       Me._TextEntry.Trimmed = False
       RaiseEvent TrimmedChanged(Me, EventArgs.Empty)
-      If Me._iLastLine <> Me.CurrentCursorPos Then
-        Me._iLastLine = Me.CurrentCursorPos
+      If Me._iLastLine <> Me.CursorLineIndex Then
+        Me._iLastLine = Me.CursorLineIndex
         RaiseEvent LineChanged(Me, EventArgs.Empty)
       End If
 
