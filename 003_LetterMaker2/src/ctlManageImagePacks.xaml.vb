@@ -301,7 +301,6 @@ Partial Public Class ctlManageImagePacks
     End Sub
 
     Private Sub LoadImagesFromPack()
-        Dim startTime As Long = Now.Ticks
         _iUpdateCounter = 0
         ' Clicks are blocked while images arrive. WorkComplete turns hit testing and the pack
         ' combo back on.
@@ -780,7 +779,6 @@ Partial Public Class ctlManageImagePacks
                                 SaveImagePack(False)
                         End Select
                     End If
-                    Dim iTMemory As ULong = My.Computer.Info.TotalPhysicalMemory
                     ' The selected images belong to the pack being unloaded.
                     ClearAllSelectedImages()
                     UnloadImages()
@@ -858,7 +856,7 @@ Partial Public Class ctlManageImagePacks
             If Tags.CTags.TagList.ContainsKey(frmName.ImagePackName.ToLower) Then
                 RMessageBox.R.MessageBox.Show("Can not add Tag " & frmName.ImagePackName & ", it already exists.", "Tag Add Failed", eMessageBoxButtonType.OK, eMessageBoxImage.Exclaimation, True)
             Else
-                Dim Tag As Tags.CTag = Tags.CTags.AddTag(frmName.ImagePackName, False)
+                Tags.CTags.AddTag(frmName.ImagePackName, False)
                 SetUpTagsToImage()
             End If
         End If

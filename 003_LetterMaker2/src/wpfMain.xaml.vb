@@ -440,7 +440,6 @@ Public Class wpfMain
     Private Sub cmdSaveSettings_Click(sender As Object, e As RoutedEventArgs)
         Try
             Dim sfd As SaveFileDialog
-            Dim b As Boolean?
 
             sfd = New SaveFileDialog
             sfd.Filter = "SLM Setting File(.slmsf)|*.slmsf"

@@ -12,10 +12,10 @@ Public Class wpfNewImagePack
 
     Public Property ImagePackName() As String
         Get
-            Return CType(Me.txtName, TextBox).Text
+            Return Me.txtName.Text
         End Get
         Set(ByVal value As String)
-            CType(Me.txtName, TextBox).Text = value
+            Me.txtName.Text = value
         End Set
     End Property
 
@@ -49,7 +49,7 @@ Public Class wpfNewImagePack
     Private Sub RALRAREXTextBox_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.TextChangedEventArgs)
         ' OK is enabled only when the trimmed name has at least three characters. For example, "
         ' ab " keeps it disabled.
-        Me.cmdOk.IsEnabled = (CType(Me.txtName, TextBox).Text.Trim.Length > 2)
+        Me.cmdOk.IsEnabled = (Me.txtName.Text.Trim.Length > 2)
 
     End Sub
 

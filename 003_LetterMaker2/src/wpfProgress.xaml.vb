@@ -54,7 +54,7 @@ Partial Public Class wpfProgress
 
     Public Property Min() As Double
         Get
-            Return CDbl(Me.pbProgress.Minimum)
+            Return Me.pbProgress.Minimum
         End Get
         Set(ByVal value As Double)
             Me.pbProgress.Minimum = value
@@ -63,7 +63,7 @@ Partial Public Class wpfProgress
 
     Public Property Max() As Double
         Get
-            Return CDbl(Me.pbProgress.Maximum)
+            Return Me.pbProgress.Maximum
         End Get
         Set(ByVal value As Double)
             Me.pbProgress.Maximum = value

@@ -421,7 +421,6 @@ Namespace ImagePacks
             Dim ItemHeader As ZipItemLocalHeader = New ZipItemLocalHeader("Manifest.xml")
             zipWriter1.WriteItemLocalHeader(ItemHeader)
             Dim utf As New System.Text.UTF8Encoding
-            Dim x As Integer = 0
             Dim HeaderData() As Byte = utf.GetBytes(XMLString)
             zipWriter1.WriteItemData(HeaderData, 0, HeaderData.Count)
         End Sub

@@ -52,9 +52,6 @@ Public Class CImageProcessor
 
         source.CopyPixels(AllBytes, iStride, 0)
 
-        Dim iWidth As Integer = source.PixelWidth
-        Dim iHeight As Integer = source.PixelHeight
-        Dim iByteCount As Integer = AllBytes.Length - 1
         Dim Index As Integer = -1
         List.MaxRow = source.PixelHeight - 1
         List.MaxCol = source.PixelWidth - 1
@@ -100,9 +97,6 @@ Public Class CImageProcessor
 
         source.CopyPixels(AllBytes, iStride, 0)
 
-        Dim iWidth As Integer = source.PixelWidth
-        Dim iHeight As Integer = source.PixelHeight
-        Dim iByteCount As Integer = AllBytes.Length - 1
         Dim Index As Integer = -1
         Dim iMinRowIdx As Integer = Int32.MaxValue
         Dim iMinColIdx As Integer = Int32.MaxValue
@@ -155,21 +149,19 @@ Public Class CImageProcessor
 
             ' Example: visible columns 10 to 19 give left 8 and width 13, which covers columns 8
             ' to 20.
-            Dim iWidth1 As Integer = iMaxColIdx - iMinColIdx + 4
+            Dim iWidth As Integer = iMaxColIdx - iMinColIdx + 4
 
             ' Clamping keeps the rectangle inside the bitmap when content touches the right or
             ' bottom edge.
-            If iWidth1 + iLeft > source.PixelWidth Then
-                iWidth1 = source.PixelWidth - iLeft
+            If iWidth + iLeft > source.PixelWidth Then
+                iWidth = source.PixelWidth - iLeft
             End If
-            Dim iHeight1 As Integer = iMaxRowIdx - iMinRowIdx + 4
+            Dim iHeight As Integer = iMaxRowIdx - iMinRowIdx + 4
 
-            If iHeight1 + iTop > source.PixelHeight Then
-                iHeight1 = source.PixelHeight - iTop
+            If iHeight + iTop > source.PixelHeight Then
+                iHeight = source.PixelHeight - iTop
             End If
-            Dim rcReturn As New Int32Rect(iLeft, iTop, iWidth1, iHeight1)
-
-            Return rcReturn
+            Return New Int32Rect(iLeft, iTop, iWidth, iHeight)
         Else
             Return New Int32Rect(0, 0, source.PixelWidth, source.PixelHeight)
         End If

@@ -401,7 +401,7 @@ Friend Class CLetterImage
                 End If
                 ' Example with 20 by 20 cells: a pixel at Row 5, Col 3 lands at x = (3 - 1) * 20 =
                 ' 40 and y = (5 - 2 - 1) * 20 = 40, plus centring offsets.
-                dc.DrawImage(SLMImage.Image, GetDrawRectangle(SLMImage, CInt(Pixel.Row) - 2, CInt(Pixel.Col)))
+                dc.DrawImage(SLMImage.Image, GetDrawRectangle(SLMImage, Pixel.Row - 2, Pixel.Col))
 
                 dc.Close()
                 RendBmp.Render(DrawVis)
@@ -413,7 +413,7 @@ Friend Class CLetterImage
             For Each Pixel As CPixColorLoc In Pixels.PixList
                 _iRandIndex += 1
                 Dim SLMImage As CSLMImage = GetSLMImageToDraw()
-                dc.DrawImage(SLMImage.Image, GetDrawRectangle(SLMImage, CInt(Pixel.Row) - 2, CInt(Pixel.Col)))
+                dc.DrawImage(SLMImage.Image, GetDrawRectangle(SLMImage, Pixel.Row - 2, Pixel.Col))
             Next
             dc.Close()
             RendBmp.Render(DrawVis)
@@ -511,10 +511,8 @@ Friend Class CLetterImage
         Dim IImageHeight As Integer
         Dim dXPad As Double
         Dim dYPad As Double
-        Dim dOutlineWidth As Double
         Dim DrawPoint As Point
         If _bIsCursor Then
-            dOutlineWidth = CInt(_Config.OutlineSize * 2)
             Dim ViewRect As Rect = New Rect(0, 0, CInt(_ImageGroup.MaxImageWidth), CInt(BaseFormattedText.Height))
             ActualDC.DrawRectangle(brushBefore, Nothing, ViewRect)
             ActualDC.DrawRectangle(Nothing, _OutlinePen, ViewRect)
@@ -531,8 +529,8 @@ Friend Class CLetterImage
 
         dXPad = _dXDrawPadding * 2
         dYPad = _dYDrawPadding * 2
-        IImageWidth = CInt((_dLetterWidth + dXPad))
-        IImageHeight = CInt((_dLetterHeight + dYPad))
+        IImageWidth = CInt(_dLetterWidth + dXPad)
+        IImageHeight = CInt(_dLetterHeight + dYPad)
 
         If _bIsCursor = False Then
             ' Transforms are pushed before the mask and image, so rotation and skew move the mask,
@@ -540,7 +538,7 @@ Friend Class CLetterImage
             DoTransform(ActualDC, IImageWidth, IImageHeight)
             Dim OutlineImage As DrawingVisual = New DrawingVisual
             Dim OutlineDC As DrawingContext = OutlineImage.RenderOpen
-            Dim TextImage As RenderTargetBitmap = New RenderTargetBitmap((IImageWidth), (IImageHeight), BackImageToUse.DpiX, BackImageToUse.DpiY, BackImageToUse.Format)
+            Dim TextImage As RenderTargetBitmap = New RenderTargetBitmap(IImageWidth, IImageHeight, BackImageToUse.DpiX, BackImageToUse.DpiY, BackImageToUse.Format)
             Dim TextGeometry As Media.Geometry = _FormattedText.BuildGeometry(DrawPoint)
             ' The glyph is filled with the pen's brush and also stroked. The mask is therefore
             ' opaque over the glyph plus half the pen width outside its edge.
@@ -681,8 +679,7 @@ Friend Class CLetterImage
             iX = ((iCol - 1) * _ImageGroup.MaxImageWidth) + iXImageOffset
             iY = ((iRow - 1) * _ImageGroup.MaxImageHeight) + iYImageOffset
         End If
-        Dim DrawRect As Rect = New Rect(iX, iY, Image.Image.Width, Image.Image.Height)
-        Return DrawRect
+        Return New Rect(iX, iY, Image.Image.Width, Image.Image.Height)
     End Function
 
     Private Function GetSLMImageToDraw() As CSLMImage

@@ -158,7 +158,6 @@ Public Class CTextEntry
     Friend Sub SetCurrentLineJustification(ByVal eJustify As CConfigInfo.eLineJustify)
         Dim bChanged As Boolean = False
 
-        Dim Entry As ctlEntry = _EntryControl
         Dim iEnd As Integer
         Dim iStart As Integer
         If _Selection.SelectionLength = 0 Then
@@ -436,11 +435,7 @@ Public Class CTextEntry
     End Sub
     Private Sub ResetLetterOptions(ByVal LetterImage As CLetterImage)
 
-        Dim Config As CConfigInfo
-
-        Config = CConfig.Config
-
-        LetterImage.ReRenderImage(_ImageGroups.CurrentImageGroup, Config)
+        LetterImage.ReRenderImage(_ImageGroups.CurrentImageGroup, CConfig.Config)
 
     End Sub
     Friend Sub ReCalcLetterLinesDimensions()
@@ -551,7 +546,6 @@ Public Class CTextEntry
             Dim RTLetter As Windows.Media.Imaging.RenderTargetBitmap
             RTLetter = Letter.RenderedImage
             If RTLetter IsNot Nothing Then
-                Dim RTIfD As Windows.Media.Imaging.RenderTargetBitmap = GetImageForDraw(Letter.RenderedImage)
                 DrawingContext.DrawImage(Letter.RenderedImage, Letter.DrawRectangle)
             End If
         Next
@@ -625,8 +619,6 @@ Public Class CTextEntry
             Dim Line As CTextLine
 
             For Each Line In _TextLines.Values
-                Dim bLineIsSelected As Boolean = False
-
                 Dim Letter As CLetterImage
 
                 For Each Letter In Line.LetterImages.Values

@@ -273,12 +273,6 @@ Namespace Text_Classes
         Me._Cursor.Dispose()
         Me._Cursor = Nothing
       End If
-      Dim iFontSize As Integer = 0
-      If CConfig.Config.UseSmoothLetters = True Then
-        iFontSize = CConfig.Config.SmoothImageFontSize
-      Else
-        iFontSize = CConfig.Config.ClassicImageFontSize
-      End If
       ' The cursor is an empty-text letter image built from the current config and the current
       ' image group.
       Me._Cursor = New CLetterImage("", CConfig.Config, Me._ImageGroups.CurrentImageGroup, True)
@@ -362,14 +356,11 @@ Namespace Text_Classes
       If Me._Cursor.RenderedImage IsNot Nothing Then
         Dim dWidth As Double = Me._Cursor.RenderedImage.PixelWidth
         Dim dHeight As Double = Me._Cursor.RenderedImage.PixelHeight
-        Dim Rec As New Rect(dScreenX, dScreenY, dWidth, dHeight)
-
-        Return Rec
+        Return New Rect(dScreenX, dScreenY, dWidth, dHeight)
       End If
 
       ' Fallback size used when the cursor has no rendered image.
-      Dim rect As New Rect(dScreenX, dScreenY, 10, 20)
-      Return rect
+      Return New Rect(dScreenX, dScreenY, 10, 20)
 
     End Function
 
