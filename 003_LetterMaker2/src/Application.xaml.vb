@@ -254,7 +254,7 @@ Class Application
         'Since both views can be open at the same time, I will preset the color shemes here.
 
         'Ribbon
-        Ribbon.SetColorScheme(CType(2, eRibbonVisualStyle))
+        Ribbon.SetColorScheme(eRibbonVisualStyle.Office2007Black)
         'Editors
         EditColors.ChangeColorScheme(CType(1, eEditorsVisualStyle))
     End Sub
