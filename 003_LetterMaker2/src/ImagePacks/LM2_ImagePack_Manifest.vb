@@ -171,13 +171,13 @@ Namespace ImagePacks
                     Else
                         'I memory this code says run this code this data i do not need, 
                         'so this code is not really important just run it, just passing by
-                        Dim sDataToUseOnlyAsAPassThroughBuffer As Integer = 50000
+                        Dim iDataToUseOnlyAsAPassThroughBuffer As Integer = 50000
                         ' Entries not loaded are read through and discarded, so the next header
                         ' read starts after them. The array has an upper bound of 50000, which
                         ' gives 50001 bytes, and each read asks for 50000.
-                        Dim bDataToUseOnlyAsAPassThroughBuffer(sDataToUseOnlyAsAPassThroughBuffer) As Byte
+                        Dim bDataToUseOnlyAsAPassThroughBuffer(iDataToUseOnlyAsAPassThroughBuffer) As Byte
                         Do
-                        Loop While Zipread1.ReadItemData(bDataToUseOnlyAsAPassThroughBuffer, 0, sDataToUseOnlyAsAPassThroughBuffer) <> 0
+                        Loop While Zipread1.ReadItemData(bDataToUseOnlyAsAPassThroughBuffer, 0, iDataToUseOnlyAsAPassThroughBuffer) <> 0
                     End If
                 Loop Until itemHeader Is Nothing
             End Using
@@ -216,10 +216,10 @@ Namespace ImagePacks
                     Else
                         'I memory this code says run this code this data i do not need, 
                         'so this code is not really important just run it, just passing by
-                        Dim sDataToUseOnlyAsAPassThroughBuffer As Integer = 100000
-                        Dim bDataToUseOnlyAsAPassThroughBuffer(sDataToUseOnlyAsAPassThroughBuffer) As Byte
+                        Dim iDataToUseOnlyAsAPassThroughBuffer As Integer = 100000
+                        Dim bDataToUseOnlyAsAPassThroughBuffer(iDataToUseOnlyAsAPassThroughBuffer) As Byte
                         Do
-                        Loop While Zipread1.ReadItemData(bDataToUseOnlyAsAPassThroughBuffer, 0, sDataToUseOnlyAsAPassThroughBuffer) <> 0
+                        Loop While Zipread1.ReadItemData(bDataToUseOnlyAsAPassThroughBuffer, 0, iDataToUseOnlyAsAPassThroughBuffer) <> 0
                     End If
                 Loop Until itemHeader Is Nothing
                 ' iProgress is replaced by this pack's count, not added to.
