@@ -554,21 +554,6 @@ Public Class CTextEntry
         Return RT
 
     End Function
-    Private Function GetImageForDraw(ByVal LetterImage As Windows.Media.Imaging.RenderTargetBitmap) As Windows.Media.Imaging.RenderTargetBitmap
-
-        Dim RTIfD As New Windows.Media.Imaging.RenderTargetBitmap(LetterImage.PixelWidth, LetterImage.PixelHeight, LetterImage.DpiX, LetterImage.DpiY, LetterImage.Format)
-        Dim DC As Windows.Media.DrawingContext
-        Dim DV As Windows.Media.DrawingVisual
-        Dim rttfm As Windows.Media.RotateTransform
-        DV = New Windows.Media.DrawingVisual
-        DC = DV.RenderOpen
-        rttfm = New Windows.Media.RotateTransform(90, LetterImage.PixelWidth / 2, LetterImage.PixelHeight / 2)
-        DC.PushTransform(rttfm)
-        DC.DrawImage(LetterImage, New Windows.Rect(0, 0, LetterImage.PixelWidth, LetterImage.PixelHeight))
-        DC.Close()
-        RTIfD.Render(DV)
-        Return RTIfD
-    End Function
     ''' <summary>
     ''' Every line is re-measured, then offset against the widest line. For example, with a widest
     ''' width of 300 and a line of 200, Center gives 50 and Right gives 100. The widest line always
